@@ -1,7 +1,7 @@
 Imports RestSharp
 Imports System.Net
 
-Public Class AgentInfo
+Partial Public Class AgentInfo
 
     Private mServerState As String = ""
 

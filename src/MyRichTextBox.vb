@@ -12,7 +12,7 @@ Imports System.Drawing.Imaging
 Imports System.Collections.Specialized
 Imports System.ComponentModel
 
-Public Class MyRichTextBox
+Partial Public Class MyRichTextBox
     Inherits RichTextBox
 
     Dim WithEvents mnuRichMenu As System.Windows.Forms.ContextMenuStrip

@@ -5,7 +5,7 @@
 ' queues messages in mPending until Shown has built the page, then they are replayed in order.
 ' Closing asks for confirmation while connected, stops the channels and writes the page's html to
 ' a dated .htm file.
-Public Class frmChat
+Partial Public Class frmChat
 
     ''' <summary>
     ''' Used in the window title, in the header PaintHeader draws, and as the sender of the greeting

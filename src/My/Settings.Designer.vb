@@ -67,6 +67,14 @@ Namespace My
                 Me("companyname") = value
             End Set
         End Property
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://localhost:8780/")>  _
+        Public ReadOnly Property AppHome() As String
+            Get
+                Return CType(Me("AppHome"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
