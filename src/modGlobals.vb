@@ -53,7 +53,7 @@ Public Module modGlobals
         Return p
     End Function
 
-    ' Called once RServer runs: the wait cursor of the connect ends and the owner form steps back.
+    ' Called once RServer runs: the wait cursor that the connect set ends.
     Public Sub StartRemoteSupport(bounds As Rectangle)
         Cursor.Current = Cursors.Default
     End Sub
