@@ -313,14 +313,14 @@ Public NotInheritable Class P2PEndpoint
 
         ' Punch kinds return here even when no punch or session matches, so they never reach a
         ' session's OnPacket.
-        If k = CByte(P2PKind.PunchProbe) OrElse k = CByte(P2PKind.PunchAck) Then
+        If k = CByte(P2PWire.TPunch) OrElse k = CByte(P2PWire.TPunchAck) Then
             If Punches.TryGetValue(tag, pu) Then
                 pu.Got(from)
                 ' Probe 는 Ack 로 회신. Ack 는 별도 회신 불필요.
-                If k = CByte(P2PKind.PunchProbe) Then SendRaw(P2PWire.Make(P2PKind.PunchAck, tag, 0), from)
-            ElseIf Sessions.TryGetValue(tag, s) AndAlso k = CByte(P2PKind.PunchProbe) Then
+                If k = CByte(P2PWire.TPunch) Then SendRaw(P2PWire.Make(P2PWire.TPunchAck, tag, 0), from)
+            ElseIf Sessions.TryGetValue(tag, s) AndAlso k = CByte(P2PWire.TPunch) Then
                 ' Punch 가 이미 끝난 후 늦게 도착한 Probe — session 단계에서 Ack
-                SendRaw(P2PWire.Make(P2PKind.PunchAck, tag, 0), from)
+                SendRaw(P2PWire.Make(P2PWire.TPunchAck, tag, 0), from)
             End If
             Return
         End If
@@ -340,7 +340,7 @@ Public NotInheritable Class P2PEndpoint
         ' Registered before the first probe is sent, so an immediate answer already finds the
         ' punch.
         Punches(tag) = pu
-        Dim probe As Byte() = P2PWire.Make(P2PKind.PunchProbe, tag, 0)
+        Dim probe As Byte() = P2PWire.Make(P2PWire.TPunch, tag, 0)
 
         Dim sw = Stopwatch.StartNew()
         ' Skipped when a session is already registered, because TTL is socket-wide and would

@@ -24,7 +24,7 @@ Partial Class frmRServer
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmRServer))
-        Me.RServer = New JRemoteServer.JRemoteServer()
+        Me.RServer = New JRemote2.JRemoteServer2()
         Me.cmdConnect = New C1.Win.C1Input.C1Button()
         Me.cmdDisconnect = New C1.Win.C1Input.C1Button()
         Me.lvAgent = New System.Windows.Forms.ListView()
@@ -343,7 +343,7 @@ Partial Class frmRServer
 
     End Sub
 
-    Friend WithEvents RServer As JRemoteServer.JRemoteServer
+    Friend WithEvents RServer As JRemote2.JRemoteServer2
     Friend WithEvents cmdConnect As C1.Win.C1Input.C1Button
     Friend WithEvents cmdDisconnect As C1.Win.C1Input.C1Button
     Friend WithEvents lvAgent As ListView

@@ -64,6 +64,26 @@ Public Class frmRServer
 
     End Sub
 
+    ' Also called by frmChat when its window closes.
+    Public Sub StopAnyScreenRecord()
+        If IsSupportScreenRecord() Then StopScreenRecord()
+    End Sub
+
+    Private Sub cmdDisconnect_Click(sender As Object, e As EventArgs)
+        DisconnectedNormally = True
+        If RServer.IsStarted Then
+            RServer.SendMessage("end:")
+            RServer.Stop()
+        End If
+        StopAnyScreenRecord()
+        If IsNothing(Me.Tag) = False Then CType(Me.Tag, Form).Close()
+    End Sub
+
+    Private Sub frmRServer_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs)
+        If RServer.IsStarted Then RServer.Stop()
+        StopAnyScreenRecord()
+    End Sub
+
     Private Sub frmRServer_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
 
         Dim CommandStr As String
@@ -263,7 +283,8 @@ Public Class frmRServer
         Return Convert.ToDouble(Environment.OSVersion.Version.Major & "." & Environment.OSVersion.Version.Minor) > 7
     End Function
 
-    Private Sub RServer_JRemoteServerConnected(ByVal aSender As Object, ByVal aSocketEventArgs As JRemoteServer.SocketEventArgs) Handles RServer.Connected
+    Private Sub RServer_JRemoteServerConnected(ByVal aSender As Object, ByVal aSocketEventArgs As JRemote2.SocketEventArgs) Handles RServer.Connected
+        OnSupportConnected()
     End Sub
 
     Private Sub MarkOnSupport(Optional sc As Screen = Nothing)

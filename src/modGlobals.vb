@@ -58,6 +58,11 @@ Public Module modGlobals
         Cursor.Current = Cursors.Default
     End Sub
 
+    ' True when f is the active window of this program.
+    Public Function IsMeOnTop(f As Form) As Boolean
+        Return Form.ActiveForm Is f
+    End Function
+
 End Module
 
 Public Module modScreenSize
@@ -70,4 +75,18 @@ Public Module modScreenSize
         Return r
     End Function
 
+    ' Callers send WM_SETREDRAW (11) around batch edits; managed WinForms has no such switch, so
+    ' painting goes on and the caller's own Invalidate repaints the result.
+    Public Function SendMessage(hWnd As IntPtr, msg As UInteger, wParam As IntPtr, lParam As IntPtr) As IntPtr
+        Return IntPtr.Zero
+    End Function
+
 End Module
+
+' Draws the user's eye to a window; with managed WinForms only, that is bringing it forward.
+Public NotInheritable Class clsFlashWindow
+    Public Shared Sub FlashWindow(hwnd As IntPtr, flashCaption As Boolean, untilForeground As Boolean, count As Integer)
+        Dim f = TryCast(Control.FromHandle(hwnd), Form)
+        If f IsNot Nothing AndAlso Form.ActiveForm IsNot f Then f.Activate()
+    End Sub
+End Class

@@ -103,6 +103,11 @@ Namespace JRemote2
         End Sub
     End Class
 
+    ' Frame types that the share window sends back to the sharing side.
+    Public Enum Command As Byte
+        SelectMonitor = 11
+    End Enum
+
     Public Enum DrawTool
         Pen
         Circle
