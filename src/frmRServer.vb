@@ -418,7 +418,7 @@ Public Class frmRServer
 #Disable Warning IDE1006 ' 命名樣式
     Private Sub RServer_ReceiveChatMessage(aSender As Object, aMessage As String) Handles RServer.ReceiveChatMessage
 #Enable Warning IDE1006 ' 命名樣式
-        Dim stCommand As String = If(aMessage.Contains("^_50_'t_"), aMessage.Substring(0, aMessage.IndexOf("^_50_'t_")), "")
+        Dim stCommand As String = If(aMessage.LastIndexOf("^_50_'t_") > 4, aMessage.Substring(0, aMessage.LastIndexOf("^_50_'t_") - 4), "")
         Select Case stCommand
             Case "{$$(^_50_'t_)$$}control_command"
                 DisconnectedByAgent = True
@@ -459,14 +459,14 @@ Public Class frmRServer
                     Threading.Thread.Sleep(500)
                     If RServer.IsStarted = False Then Exit For
                 Next
-                Dim chatHisArr As String() = aMessage.Substring(aMessage.IndexOf("^_50_'t_") + 12).Split({vbCrLf}, 5, StringSplitOptions.RemoveEmptyEntries)
+                Dim chatHisArr As String() = aMessage.Substring(aMessage.LastIndexOf("^_50_'t_") + 12).Split({vbCrLf}, 5, StringSplitOptions.RemoveEmptyEntries)
                 Timer2.Tag = chatHisArr
                 Timer2.Enabled = True
                 Exit Sub
 
 
             Case "{$$(^_50_'t_)$$}special_command"
-                Dim crCommandStr As String = aMessage.Substring(aMessage.IndexOf("^_50_'t_") + 12)
+                Dim crCommandStr As String = aMessage.Substring(aMessage.LastIndexOf("^_50_'t_") + 12)
                 Try
                     Select Case crCommandStr
                         Case Is = ""

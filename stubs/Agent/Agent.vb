@@ -1,0 +1,42 @@
+' Agent-side stand-in (the agent's own program is not part of this project): a form that hosts the
+' project's JRemoteViewer2, listens on the port given as the first argument (default 5950, the port
+' of the online agent in stubs/WebService/agents.txt), shows the customer's screen and chat, and
+' sends chat lines and the commands that frmRServer handles.
+Imports System.Drawing
+Imports System.Windows.Forms
+Imports HelpMe.JRemote2
+
+Module Agent
+
+    Const Mark As String = "{$$(^_50_'t_)$$}"
+
+    Sub Main(args As String())
+        Dim f As New Form With {.Text = "Agent stand-in", .Size = New Size(900, 700)}
+        Dim viewer As New JRemoteViewer2 With {.Dock = DockStyle.Fill}
+        Dim log As New ListBox With {.Dock = DockStyle.Right, .Width = 280}
+        Dim line As New TextBox With {.Dock = DockStyle.Fill}
+        Dim bar As New FlowLayoutPanel With {.Dock = DockStyle.Right, .AutoSize = True}
+        Dim bottom As New Panel With {.Dock = DockStyle.Bottom, .Height = 30}
+        bottom.Controls.Add(line) : bottom.Controls.Add(bar)
+        f.Controls.Add(viewer) : f.Controls.Add(log) : f.Controls.Add(bottom)
+        Dim send = Sub(text As String, msg As String)
+                       Dim b As New Button With {.Text = text, .AutoSize = True}
+                       AddHandler b.Click, Sub()
+                                               viewer.SendMessage(If(msg, line.Text))
+                                               log.Items.Add("> " & If(msg, line.Text))
+                                           End Sub
+                       bar.Controls.Add(b)
+                   End Sub
+        send("Send", Nothing)
+        send("Disconnect", Mark & "control_command" & Mark)
+        send("Monitor off", Mark & "special_command" & Mark & "monitoroff")
+        AddHandler viewer.ReceiveChatMessage, Sub(s, m) log.Items.Add("< " & m)
+        AddHandler viewer.Connected, Sub(s, e) log.Items.Add("customer connected")
+        AddHandler viewer.Disconnected, Sub(s, e) log.Items.Add("customer disconnected")
+        AddHandler viewer.ThrowErrorsBack, Sub(m) log.Items.Add("error: " & m)
+        viewer.Initialize(True, False, "127.0.0.1", If(args.Length > 0, CInt(args(0)), 5950), 0)
+        AddHandler f.Shown, Sub() viewer.Connect()
+        Application.Run(f)
+    End Sub
+
+End Module
