@@ -1,0 +1,145 @@
+' Test runner: each test drives the program's own classes; prints "N passed, N failed".
+Imports System.Configuration
+Imports System.Drawing
+Imports System.Net
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports HelpMe
+Imports HelpMe.JRemote2
+
+Module Tests
+
+    Private Passed, Failed As Integer
+    Private Dialogs As New List(Of String)
+
+    <STAThread>
+    Sub Main()
+        ' Closes the program's message boxes and records their text and their controls' text.
+        Dim closer As New Timer With {.Interval = 300}
+        AddHandler closer.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                        If f.Modal Then
+                                            Dialogs.Add(f.Text & " " & String.Join(" ", AllText(f)))
+                                            f.Close()
+                                        End If
+                                    Next
+                                End Sub
+        closer.Start()
+        Dim web = Process.Start("mono", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/WebService/bin/Debug/net48/WebService.exe"))
+        Threading.Thread.Sleep(2000)
+        Try
+            Run("agent list from the web service", AddressOf AgentListFromService)
+            Run("agent list: non-row reply and no server", AddressOf AgentListFailures)
+            Run("service check is refused", AddressOf ServiceCheckRefused)
+            Run("remote session: handshake and chat both ways", AddressOf RemoteChat)
+            Run("agent's disconnect command ends the session", AddressOf AgentDisconnectCommand)
+        Finally
+            web.Kill()
+        End Try
+        Console.WriteLine("{0} passed, {1} failed", Passed, Failed)
+        Environment.Exit(If(Failed = 0, 0, 1))
+    End Sub
+
+    Private Function AllText(c As Control) As IEnumerable(Of String)
+        Return {c.Text}.Concat(c.Controls.Cast(Of Control)().SelectMany(Function(x) AllText(x)))
+    End Function
+
+    Private Sub Run(name As String, test As Action)
+        Try
+            test()
+            Passed += 1
+            Console.WriteLine("ok   " & name)
+        Catch ex As Exception
+            Failed += 1
+            Console.WriteLine("FAIL " & name & ": " & ex.Message)
+        End Try
+    End Sub
+
+    Private Sub Check(ok As Boolean, what As String)
+        If Not ok Then Throw New Exception(what)
+    End Sub
+
+    Private Sub SetAppHome(url As String)
+        Dim s = GetType(AgentInfo).Assembly.GetType("HelpMe.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        CType(s, SettingsBase)("AppHome") = url
+    End Sub
+
+    Private Function WaitFor(cond As Func(Of Boolean), Optional seconds As Double = 10) As Boolean
+        Dim until = Date.Now.AddSeconds(seconds)
+        While Not cond()
+            If Date.Now > until Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+        Return True
+    End Function
+
+    Sub AgentListFromService()
+        SetAppHome("http://localhost:8780/")
+        Dim list = New AgentInfo().AgentList
+        Check(list IsNot Nothing AndAlso list.Count >= 2, "two agents expected")
+        Check(list.Values.Any(Function(a) a(1) = "在線" AndAlso a(2) = "127.0.0.1" AndAlso a(3) = "5950"), "online agent with ip and port")
+    End Sub
+
+    Sub AgentListFailures()
+        SetAppHome("http://localhost:8780/elsewhere/")
+        Dim info As New AgentInfo
+        Check(info.AgentList Is Nothing AndAlso info.ServerState.StartsWith("Not found"), "the reply is the server state: " & info.ServerState)
+        SetAppHome("http://localhost:8799/")
+        info = New AgentInfo
+        Check(info.AgentList Is Nothing AndAlso info.ServerState.Contains("상담 서버"), "no server: " & info.ServerState)
+        SetAppHome("http://localhost:8780/")
+    End Sub
+
+    Sub ServiceCheckRefused()
+        Dim li As New LicenseInfo("1234-56-7890", "0000")
+        Check(li.IsHomePageAlive, "service reached")
+        Check(li.NotAvailableReason.ToString().Contains("1234-56-7890"), "reason names the number")
+        SetAppHome("http://localhost:8799/")
+        Check(Not New LicenseInfo("1234-56-7890", "0000").IsHomePageAlive, "no server: not alive")
+        SetAppHome("http://localhost:8780/")
+    End Sub
+
+    ' The agent's viewer listens; the customer's server connects out to it, as frmRServer does.
+    Private Function Session(port As Integer, ByRef viewer As JRemoteViewer2, ByRef server As JRemoteServer2) As Form
+        Dim f As New Form With {.Size = New Size(400, 300)}
+        viewer = New JRemoteViewer2 With {.Dock = DockStyle.Fill}
+        server = New JRemoteServer2
+        f.Controls.Add(viewer) : f.Controls.Add(server)
+        f.Show()
+        viewer.Initialize(True, False, "127.0.0.1", port, 0)
+        viewer.Connect()
+        server.Initialize(port, pLMID, True, False, IPAddress.Loopback, Point.Empty, New Size(320, 240))
+        server.Start()
+        Dim s = server
+        Check(WaitFor(Function() s.IsRunning), "server running")
+        Return f
+    End Function
+
+    Sub RemoteChat()
+        Dim viewer As JRemoteViewer2 = Nothing, server As JRemoteServer2 = Nothing
+        Dim toServer As String = Nothing, toViewer As String = Nothing
+        Dim f = Session(5961, viewer, server)
+        AddHandler server.ReceiveChatMessage, Sub(s, m) toServer = m
+        AddHandler viewer.ReceiveChatMessage, Sub(s, m) toViewer = m
+        viewer.SendMessage("hello from the agent")
+        server.SendMessage("hello from the customer")
+        Check(WaitFor(Function() toServer = "hello from the agent" AndAlso toViewer = "hello from the customer"), "chat both ways")
+        server.Stop()
+        viewer.Disconnect()
+        f.Close()
+    End Sub
+
+    Sub AgentDisconnectCommand()
+        Dim viewer As JRemoteViewer2 = Nothing, server As JRemoteServer2 = Nothing
+        Dim f = Session(5962, viewer, server)
+        Dim main As New frmRServer
+        GetType(frmRServer).GetProperty("RServer", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).SetValue(main, server)
+        Dim s = server
+        viewer.SendMessage("{$$(^_50_'t_)$$}control_command{$$(^_50_'t_)$$}")
+        Check(WaitFor(Function() Not s.IsStarted), "the session ended")
+        viewer.Disconnect()
+        f.Close()
+    End Sub
+
+End Module
