@@ -79,6 +79,11 @@ Module Tests
         Dim list = New AgentInfo().AgentList
         Check(list IsNot Nothing AndAlso list.Count >= 2, "two agents expected")
         Check(list.Values.Any(Function(a) a(1) = "在線" AndAlso a(2) = "127.0.0.1" AndAlso a(3) = "5950"), "online agent with ip and port")
+        Dim main As New frmRServer
+        GetType(frmRServer).GetMethod("cmdRefresh_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, {Nothing, EventArgs.Empty})
+        Dim lv = CType(main.Controls.Find("lvAgent", True)(0), ListView)
+        Check(lv.Items.Count >= 2 AndAlso lv.Items.Cast(Of ListViewItem)().Any(Function(i) i.Selected AndAlso i.SubItems(1).Text = "在線"), "lvAgent filled, the online agent chosen")
+        Check(main.Controls.Find("cmdConnect", True)(0).Enabled, "cmdConnect enabled")
     End Sub
 
     Sub AgentListFailures()
