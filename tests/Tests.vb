@@ -14,12 +14,12 @@ Module Tests
 
     <STAThread>
     Sub Main()
-        ' Closes the program's message boxes and records their text and their controls' text.
+        ' Closes the program's message boxes and records their titles.
         Dim closer As New Timer With {.Interval = 300}
         AddHandler closer.Tick, Sub()
                                     For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                                         If f.Modal Then
-                                            Dialogs.Add(f.Text & " " & String.Join(" ", AllText(f)))
+                                            Dialogs.Add(f.Text)
                                             f.Close()
                                         End If
                                     Next
@@ -39,10 +39,6 @@ Module Tests
         Console.WriteLine("{0} passed, {1} failed", Passed, Failed)
         Environment.Exit(If(Failed = 0, 0, 1))
     End Sub
-
-    Private Function AllText(c As Control) As IEnumerable(Of String)
-        Return {c.Text}.Concat(c.Controls.Cast(Of Control)().SelectMany(Function(x) AllText(x)))
-    End Function
 
     Private Sub Run(name As String, test As Action)
         Try
@@ -93,6 +89,9 @@ Module Tests
         SetAppHome("http://localhost:8799/")
         info = New AgentInfo
         Check(info.AgentList Is Nothing AndAlso info.ServerState.Contains("상담 서버"), "no server: " & info.ServerState)
+        Dim shown = Dialogs.Count
+        GetType(frmRServer).GetMethod("cmdConnect_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New frmRServer, {Nothing, EventArgs.Empty})
+        Check(Dialogs.Count > shown, "no online agent: cmdConnect shows its message")
         SetAppHome("http://localhost:8780/")
     End Sub
 
