@@ -32,6 +32,7 @@ Module Tests
             Run("agent list: non-row reply and no server", AddressOf AgentListFailures)
             Run("service check is refused", AddressOf ServiceCheckRefused)
             Run("remote session: handshake and chat both ways", AddressOf RemoteChat)
+            Run("cmdConnect's connect: to the agent, and nothing listening", AddressOf ConnectToAgent)
             Run("agent's disconnect command ends the session", AddressOf AgentDisconnectCommand)
         Finally
             web.Kill()
@@ -132,6 +133,20 @@ Module Tests
         server.Stop()
         viewer.Disconnect()
         f.Close()
+    End Sub
+
+    Sub ConnectToAgent()
+        Dim viewer As New JRemoteViewer2
+        viewer.Initialize(True, False, "127.0.0.1", 5963, 0)
+        viewer.Connect()
+        Dim main As New frmRServer
+        Dim connect = GetType(frmRServer).GetMethod("ConnectToRemoteComputer", BindingFlags.NonPublic Or BindingFlags.Instance)
+        connect.Invoke(main, {"Agent Kim", "127.0.0.1", 5963})
+        Check(CType(GetType(frmRServer).GetProperty("RServer", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(main), JRemoteServer2).IsRunning, "connected within the wait")
+        viewer.Disconnect()
+        Dim shown = Dialogs.Count
+        connect.Invoke(New frmRServer, {"Agent Kim", "127.0.0.1", 5999})
+        Check(Dialogs.Count > shown, "time-out message")
     End Sub
 
     Sub AgentDisconnectCommand()
