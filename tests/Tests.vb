@@ -56,6 +56,17 @@ Module Tests
         If Not ok Then Throw New Exception(what)
     End Sub
 
+    ' frmRServer's own handlers and its RServer control, which are not public.
+    Private Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+
+    Private Sub CallForm(main As frmRServer, name As String, ParamArray args As Object())
+        GetType(frmRServer).GetMethod(name, Hidden).Invoke(main, args)
+    End Sub
+
+    Private Function RServerProperty() As PropertyInfo
+        Return GetType(frmRServer).GetProperty("RServer", Hidden)
+    End Function
+
     Private Sub SetAppHome(url As String)
         Dim s = GetType(AgentInfo).Assembly.GetType("HelpMe.My.MySettings").GetProperty("Default").GetValue(Nothing)
         CType(s, SettingsBase)("AppHome") = url
@@ -77,7 +88,7 @@ Module Tests
         Check(list IsNot Nothing AndAlso list.Count >= 2, "two agents expected")
         Check(list.Values.Any(Function(a) a(1) = "在線" AndAlso a(2) = "127.0.0.1" AndAlso a(3) = "5950"), "online agent with ip and port")
         Dim main As New frmRServer
-        GetType(frmRServer).GetMethod("cmdRefresh_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, {Nothing, EventArgs.Empty})
+        CallForm(main, "cmdRefresh_Click", Nothing, EventArgs.Empty)
         Dim lv = CType(main.Controls.Find("lvAgent", True)(0), ListView)
         Check(lv.Items.Count >= 2 AndAlso lv.Items.Cast(Of ListViewItem)().Any(Function(i) i.Selected AndAlso i.SubItems(1).Text = "在線"), "lvAgent filled, the online agent chosen")
         Check(main.Controls.Find("cmdConnect", True)(0).Enabled, "cmdConnect enabled")
@@ -91,7 +102,7 @@ Module Tests
         info = New AgentInfo
         Check(info.AgentList Is Nothing AndAlso info.ServerState.Contains("상담 서버"), "no server: " & info.ServerState)
         Dim shown = Dialogs.Count
-        GetType(frmRServer).GetMethod("cmdConnect_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New frmRServer, {Nothing, EventArgs.Empty})
+        CallForm(New frmRServer, "cmdConnect_Click", Nothing, EventArgs.Empty)
         Check(Dialogs.Count > shown, "no online agent: cmdConnect shows its message")
         SetAppHome("http://localhost:8780/")
     End Sub
@@ -140,12 +151,11 @@ Module Tests
         viewer.Initialize(True, False, "127.0.0.1", 5963, 0)
         viewer.Connect()
         Dim main As New frmRServer
-        Dim connect = GetType(frmRServer).GetMethod("ConnectToRemoteComputer", BindingFlags.NonPublic Or BindingFlags.Instance)
-        connect.Invoke(main, {"Agent Kim", "127.0.0.1", 5963})
-        Check(CType(GetType(frmRServer).GetProperty("RServer", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(main), JRemoteServer2).IsRunning, "connected within the wait")
+        CallForm(main, "ConnectToRemoteComputer", "Agent Kim", "127.0.0.1", 5963)
+        Check(CType(RServerProperty().GetValue(main), JRemoteServer2).IsRunning, "connected within the wait")
         viewer.Disconnect()
         Dim shown = Dialogs.Count
-        connect.Invoke(New frmRServer, {"Agent Kim", "127.0.0.1", 5999})
+        CallForm(New frmRServer, "ConnectToRemoteComputer", "Agent Kim", "127.0.0.1", 5999)
         Check(Dialogs.Count > shown, "time-out message")
     End Sub
 
@@ -153,7 +163,7 @@ Module Tests
         Dim viewer As JRemoteViewer2 = Nothing, server As JRemoteServer2 = Nothing
         Dim f = Session(5962, viewer, server)
         Dim main As New frmRServer
-        GetType(frmRServer).GetProperty("RServer", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).SetValue(main, server)
+        RServerProperty().SetValue(main, server)
         Dim s = server
         viewer.SendMessage("{$$(^_50_'t_)$$}control_command{$$(^_50_'t_)$$}")
         Check(WaitFor(Function() Not s.IsStarted), "the session ended")

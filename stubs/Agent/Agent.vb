@@ -22,8 +22,9 @@ Module Agent
         Dim send = Sub(text As String, msg As String)
                        Dim b As New Button With {.Text = text, .AutoSize = True}
                        AddHandler b.Click, Sub()
-                                               viewer.SendMessage(If(msg, line.Text))
-                                               log.Items.Add("> " & If(msg, line.Text))
+                                               Dim m As String = If(msg, line.Text)
+                                               viewer.SendMessage(m)
+                                               log.Items.Add("> " & m)
                                            End Sub
                        bar.Controls.Add(b)
                    End Sub
