@@ -34,6 +34,7 @@ Module Tests
             Run("remote session: handshake and chat both ways", AddressOf RemoteChat)
             Run("cmdConnect's connect: to the agent, and nothing listening", AddressOf ConnectToAgent)
             Run("agent's disconnect command ends the session", AddressOf AgentDisconnectCommand)
+            Run("framing: wrong magic, short frame", AddressOf FramingErrors)
         Finally
             web.Kill()
         End Try
@@ -147,12 +148,20 @@ Module Tests
     End Sub
 
     Sub ConnectToAgent()
-        Dim viewer As New JRemoteViewer2
-        viewer.Initialize(True, False, "127.0.0.1", 5963, 0)
+        Dim viewer As New JRemoteViewer2, got As New List(Of String), info As ServerInfoEventArgs = Nothing
+        AddHandler viewer.ReceiveChatMessage, Sub(s, m) got.Add(m)
+        AddHandler viewer.ReceivServerInfo, Sub(s, e) info = e
+        viewer.Initialize(True, False, "127.0.0.1", 5950, 0)
         viewer.Connect()
         Dim main As New frmRServer
-        CallForm(main, "ConnectToRemoteComputer", "Agent Kim", "127.0.0.1", 5963)
+        ' Handles as the shown form would have them, without its service-check dialog.
+        For Each c As Control In {main, main.Controls.Find("lvAgent", True)(0), CType(RServerProperty().GetValue(main), Control)}
+            c.Handle.ToString()
+        Next
+        CallForm(main, "cmdRefresh_Click", Nothing, EventArgs.Empty)
+        CallForm(main, "cmdConnect_Click", Nothing, EventArgs.Empty)
         Check(CType(RServerProperty().GetValue(main), JRemoteServer2).IsRunning, "connected within the wait")
+        Check(WaitFor(Function() info IsNot Nothing AndAlso got.Any(Function(m) m.StartsWith("customer_info^_50_'t_"))), "server info and customer_info reach the agent")
         viewer.Disconnect()
         Dim shown = Dialogs.Count
         CallForm(New frmRServer, "ConnectToRemoteComputer", "Agent Kim", "127.0.0.1", 5999)
@@ -169,6 +178,21 @@ Module Tests
         Check(WaitFor(Function() Not s.IsStarted), "the session ended")
         viewer.Disconnect()
         f.Close()
+    End Sub
+
+    Sub FramingErrors()
+        Check(Not Proto.IsMagic(System.Text.Encoding.ASCII.GetBytes("JRM1"), 4) AndAlso Not Proto.IsMagic(Proto.Magic, 3), "wrong or short magic refused")
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim c As New Sockets.TcpClient
+        c.Connect(IPAddress.Loopback, CType(l.LocalEndpoint, IPEndPoint).Port)
+        Dim s = l.AcceptSocket()
+        c.Client.Send(New Byte() {3, 1, 0, 0, 0, 65, 2, 10, 0, 0, 0, 1, 2})
+        c.Client.Shutdown(Sockets.SocketShutdown.Send)
+        Dim t As Byte, body As Byte() = Nothing, hdr(4) As Byte
+        Check(Proto.ReadFrame(s, hdr, t, body) AndAlso t = 3 AndAlso body.Length = 1, "whole frame read")
+        Check(Not Proto.ReadFrame(s, hdr, t, body), "short frame refused")
+        l.Stop()
     End Sub
 
 End Module
