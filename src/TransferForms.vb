@@ -1,7 +1,7 @@
 ' The small windows of FileTransfer: TransferProgressForm shows one file going out or coming in
 ' (status, progress, cancel, and the result with an open button for a received file),
 ' FileSendConfirmForm asks before several or large files go and offers to zip them into one,
-' and IncomingOfferForm is the card for an incoming offer, closed when the offer is settled.
+' and IncomingOfferForm is the card that asks whether to take an incoming offer.
 Imports System.IO
 
 ''' <summary>
@@ -105,6 +105,22 @@ End Class
 ''' </summary>
 Public Class IncomingOfferForm
     Inherits Form
+
+    Public Sub New(peerLabel As String, name As String, size As Long)
+        Text = "파일 받기"
+        FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
+        MaximizeBox = False
+        MinimizeBox = False
+        StartPosition = FormStartPosition.CenterParent
+        ClientSize = New Size(360, 110)
+        Dim info As New Label() With {.AutoSize = False, .Location = New Point(12, 12), .Size = New Size(336, 52),
+            .Text = String.Format("{0}이(가) 파일을 보내려 합니다.{1}{2} ({3})", peerLabel, vbCrLf, name, FileTransfer.FormatSize(size))}
+        Dim accept As New Button() With {.Text = "받기", .DialogResult = DialogResult.OK, .Location = New Point(182, 72), .Size = New Size(80, 28)}
+        Dim reject As New Button() With {.Text = "거절", .DialogResult = DialogResult.Cancel, .Location = New Point(268, 72), .Size = New Size(80, 28)}
+        Controls.AddRange(New Control() {info, accept, reject})
+        AcceptButton = accept
+        CancelButton = reject
+    End Sub
 
     Public Sub CloseQuietly()
         If Not IsDisposed Then Close()

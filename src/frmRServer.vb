@@ -339,6 +339,7 @@ Public Class frmRServer
     End Function
 
     Private Sub RServer_JRemoteServerClosed(sender As Object, e As EventArgs) Handles RServer.Closed
+        If ChatForm IsNot Nothing AndAlso ChatForm.FileTx IsNot Nothing Then ChatForm.FileTx.ResetForNewSession()
         If DisconnectForChangeAgent = False Then
             If Me.WindowState <> FormWindowState.Normal Then
                 Me.WindowState = FormWindowState.Normal
@@ -418,6 +419,7 @@ Public Class frmRServer
 #Disable Warning IDE1006 ' 命名樣式
     Private Sub RServer_ReceiveChatMessage(aSender As Object, aMessage As String) Handles RServer.ReceiveChatMessage
 #Enable Warning IDE1006 ' 命名樣式
+        If ChatForm IsNot Nothing AndAlso ChatForm.FileTx IsNot Nothing AndAlso ChatForm.FileTx.HandleMessage(aMessage) Then Exit Sub
         Dim stCommand As String = If(aMessage.LastIndexOf("^_50_'t_") > 4, aMessage.Substring(0, aMessage.LastIndexOf("^_50_'t_") - 4), "")
         Select Case stCommand
             Case "{$$(^_50_'t_)$$}control_command"
@@ -523,6 +525,11 @@ Public Class frmRServer
                 .CusCompanyname = CusCompanyname
                 .CusName = CusName
                 .RServer = RServer
+                .FileTx = New FileTransfer(AddressOf RServer.SendMessage, ChatForm, AgentName)
+                .FileTx.ConfirmReceive = AddressOf ConfirmReceive
+                AddHandler .FileTx.ChannelRequested, AddressOf FileTx_ChannelRequested
+                AddHandler .FileTx.Notice, AddressOf ChatForm.AddNotice
+                AddHandler .FileTx.ImageMessage, AddressOf ChatForm.AddImage
             End With
             ChatForm.InitMsg = If(Object.Equals(txtInitMsg.Tag, txtInitMsg.Text), "", txtInitMsg.Text)
             ChatForm.Show()
@@ -533,8 +540,22 @@ Public Class frmRServer
         End If
     End Sub
 
+    ' The agent asks for the side data channel on its viewer's port.
+    Private Sub FileTx_ChannelRequested(token As String)
+        DataChannel.ConnectAsync(LastIP, LastPort, token, Me, Sub(ch)
+                                                                   If ch IsNot Nothing AndAlso ChatForm IsNot Nothing Then ChatForm.FileTx.Channel = ch
+                                                               End Sub)
+    End Sub
+
+    Private Function ConfirmReceive(name As String, size As Long) As Boolean
+        Using card As New IncomingOfferForm(AgentName, name, size)
+            Return card.ShowDialog(ChatForm) = DialogResult.OK
+        End Using
+    End Function
+
     Private Sub ChatForm_Closed(sender As Object, e As EventArgs)
         Try
+            If IsNothing(ChatForm) = False AndAlso ChatForm.FileTx IsNot Nothing Then ChatForm.FileTx.Dispose()
             If IsNothing(ChatForm) = False Then ChatForm.Dispose()
         Catch ex As Exception
         End Try

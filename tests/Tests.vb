@@ -11,6 +11,7 @@ Module Tests
 
     Private Passed, Failed As Integer
     Private Dialogs As New List(Of String)
+    Private AcceptOffers As Boolean
 
     <STAThread>
     Sub Main()
@@ -20,7 +21,7 @@ Module Tests
                                     For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                                         If f.Modal Then
                                             Dialogs.Add(f.Text)
-                                            f.Close()
+                                            If AcceptOffers AndAlso TypeOf f Is IncomingOfferForm Then f.DialogResult = DialogResult.OK Else f.Close()
                                         End If
                                     Next
                                 End Sub
@@ -35,6 +36,8 @@ Module Tests
             Run("cmdConnect's connect: to the agent, and nothing listening", AddressOf ConnectToAgent)
             Run("agent's disconnect command ends the session", AddressOf AgentDisconnectCommand)
             Run("framing: wrong magic, short frame", AddressOf FramingErrors)
+            Run("files both ways on the data channel; reject, cancel at session end", AddressOf FilesBothWays)
+            Run("received file: wrong hash fails, bad offer rejected", AddressOf ReceiveChecks)
         Finally
             web.Kill()
         End Try
@@ -147,19 +150,30 @@ Module Tests
         f.Close()
     End Sub
 
+    ' frmRServer with the handles its shown form would have (without its service-check dialog),
+    ' connected by cmdConnect to the agent listed by the web service, or to one on the given port.
+    Private Function Customer(Optional port As Integer = 0) As frmRServer
+        Dim main As New frmRServer
+        Dim lv = CType(main.Controls.Find("lvAgent", True)(0), ListView)
+        For Each c As Control In {main, lv, CType(RServerProperty().GetValue(main), Control)}
+            c.Handle.ToString()
+        Next
+        If port = 0 Then
+            CallForm(main, "cmdRefresh_Click", Nothing, EventArgs.Empty)
+        Else
+            lv.FocusedItem = lv.Items.Add(New ListViewItem({"Agent Kim", "在線"}) With {.Tag = New Object() {"127.0.0.1", port}})
+        End If
+        CallForm(main, "cmdConnect_Click", Nothing, EventArgs.Empty)
+        Return main
+    End Function
+
     Sub ConnectToAgent()
         Dim viewer As New JRemoteViewer2, got As New List(Of String), info As ServerInfoEventArgs = Nothing
         AddHandler viewer.ReceiveChatMessage, Sub(s, m) got.Add(m)
         AddHandler viewer.ReceivServerInfo, Sub(s, e) info = e
         viewer.Initialize(True, False, "127.0.0.1", 5950, 0)
         viewer.Connect()
-        Dim main As New frmRServer
-        ' Handles as the shown form would have them, without its service-check dialog.
-        For Each c As Control In {main, main.Controls.Find("lvAgent", True)(0), CType(RServerProperty().GetValue(main), Control)}
-            c.Handle.ToString()
-        Next
-        CallForm(main, "cmdRefresh_Click", Nothing, EventArgs.Empty)
-        CallForm(main, "cmdConnect_Click", Nothing, EventArgs.Empty)
+        Dim main = Customer()
         Check(CType(RServerProperty().GetValue(main), JRemoteServer2).IsRunning, "connected within the wait")
         Check(WaitFor(Function() info IsNot Nothing AndAlso got.Any(Function(m) m.StartsWith("customer_info^_50_'t_"))), "server info and customer_info reach the agent")
         viewer.Disconnect()
@@ -193,6 +207,62 @@ Module Tests
         Check(Proto.ReadFrame(s, hdr, t, body) AndAlso t = 3 AndAlso body.Length = 1, "whole frame read")
         Check(Not Proto.ReadFrame(s, hdr, t, body), "short frame refused")
         l.Stop()
+    End Sub
+
+    ' The agent's side asks for the data channel on its viewer's listener once the customer's info arrives.
+    Sub FilesBothWays()
+        Dim viewer As New JRemoteViewer2, agentForm As New Form, cancelled As Boolean
+        agentForm.Handle.ToString()
+        Dim agentTx As New FileTransfer(AddressOf viewer.SendMessage, agentForm, "customer")
+        AddHandler viewer.ReceiveChatMessage, Sub(s, m)
+                                                  If agentTx.HandleMessage(m) OrElse Not m.StartsWith("customer_info") Then Return
+                                                  Dim token = DataChannel.NewToken()
+                                                  DataChannel.AcceptAsync(DataChannel.FindViewerListener(viewer), token, 10000, agentForm, Sub(ch) agentTx.Channel = ch)
+                                                  agentTx.RequestChannel(token)
+                                              End Sub
+        viewer.Initialize(True, False, "127.0.0.1", 5964, 0)
+        viewer.Connect()
+        Dim main = Customer(5964)
+        Dim chat = CType(GetType(frmRServer).GetField("ChatForm", Hidden).GetValue(main), frmChat)
+        Check(WaitFor(Function() chat.FileTx IsNot Nothing AndAlso chat.FileTx.PeerSupports AndAlso agentTx.PeerSupports), "data channel open on both sides")
+        Dim folder = FileTransfer.GetReceiveFolder()
+        Dim sendOne = Function(from As FileTransfer) As String
+                          Dim name = Guid.NewGuid().ToString("N") & ".bin", data(200000) As Byte
+                          Call New Random().NextBytes(data)
+                          IO.File.WriteAllBytes(IO.Path.Combine(IO.Path.GetTempPath(), name), data)
+                          Check(from.SendFile(IO.Path.Combine(IO.Path.GetTempPath(), name)), "offered")
+                          Check(WaitFor(Function() Not from.IsBusy), "transfer settled")
+                          Dim got = IO.Path.Combine(folder, name)
+                          Return If(IO.File.Exists(got) AndAlso IO.File.ReadAllBytes(got).SequenceEqual(data), name, Nothing)
+                      End Function
+        Check(sendOne(chat.FileTx) IsNot Nothing, "customer's file arrives whole")
+        AcceptOffers = True
+        Check(sendOne(agentTx) IsNot Nothing, "agent's file accepted on IncomingOfferForm and saved")
+        AcceptOffers = False
+        Dim told As String = Nothing
+        AddHandler agentTx.Notice, Sub(t) told = t
+        Check(sendOne(agentTx) Is Nothing AndAlso told.EndsWith("이(가) 받지 않았습니다."), "rejected file: sender told, nothing saved")
+        ' The session ends while the agent is still deciding.
+        agentTx.ConfirmReceive = Function(n, size)
+                                     viewer.Disconnect()
+                                     cancelled = WaitFor(Function() Not chat.FileTx.IsBusy)
+                                     Return False
+                                 End Function
+        Dim pending = IO.Path.Combine(IO.Path.GetTempPath(), "ftx-test.txt")
+        IO.File.WriteAllText(pending, "x")
+        Check(chat.FileTx.SendFile(pending) AndAlso WaitFor(Function() cancelled), "pending send cancelled when the session ends")
+    End Sub
+
+    Sub ReceiveChecks()
+        Dim sent As New List(Of String), owner As New Form
+        owner.Handle.ToString()
+        Dim ftx As New FileTransfer(AddressOf sent.Add, owner, "agent")
+        Check(Not ftx.HandleMessage("hello") AndAlso ftx.HandleMessage("ftx:offer|B|x|"), "chat passes through, transfer lines are taken")
+        Check(sent.Last() = "ftx:reject|B|bad", "offer with a bad size rejected")
+        ftx.HandleMessage("ftx:offer|A|0|" & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("empty.txt")))
+        Check(WaitFor(Function() sent.Contains("ftx:accept|A")), "accepted")
+        ftx.HandleMessage("ftx:end|A|00")
+        Check(sent.Last() = "ftx:fail|A|hash" AndAlso Not ftx.IsBusy, "wrong hash: fail answered")
     End Sub
 
 End Module

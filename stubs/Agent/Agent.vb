@@ -1,9 +1,11 @@
 ' Agent-side stand-in (the agent's own program is not part of this project): a form that hosts the
 ' project's JRemoteViewer2, listens on the port given as the first argument (default 5950, the port
 ' of the online agent in stubs/WebService/agents.txt), shows the customer's screen and chat, and
-' sends chat lines and the commands that frmRServer handles.
+' sends chat lines and the commands that frmRServer handles. Files go both ways through the
+' project's FileTransfer on the side DataChannel it asks for once the customer's info arrives.
 Imports System.Drawing
 Imports System.Windows.Forms
+Imports HelpMe
 Imports HelpMe.JRemote2
 
 Module Agent
@@ -31,7 +33,23 @@ Module Agent
         send("Send", Nothing)
         send("Disconnect", Mark & "control_command" & Mark)
         send("Monitor off", Mark & "special_command" & Mark & "monitoroff")
-        AddHandler viewer.ReceiveChatMessage, Sub(s, m) log.Items.Add("< " & m)
+        Dim ftx As New FileTransfer(AddressOf viewer.SendMessage, f, "고객")
+        AddHandler ftx.Notice, Sub(t) log.Items.Add(t)
+        Dim fileButton As New Button With {.Text = "Send file", .AutoSize = True}
+        AddHandler fileButton.Click, Sub()
+                                         Using d As New OpenFileDialog With {.Multiselect = True}
+                                             If d.ShowDialog(f) = DialogResult.OK Then ftx.ConfirmAndSend(d.FileNames)
+                                         End Using
+                                     End Sub
+        bar.Controls.Add(fileButton)
+        AddHandler viewer.ReceiveChatMessage, Sub(s, m)
+                                                  If ftx.HandleMessage(m) Then Return
+                                                  log.Items.Add("< " & m)
+                                                  If Not m.StartsWith("customer_info") Then Return
+                                                  Dim token As String = DataChannel.NewToken()
+                                                  DataChannel.AcceptAsync(DataChannel.FindViewerListener(viewer), token, 10000, f, Sub(ch) ftx.Channel = ch)
+                                                  ftx.RequestChannel(token)
+                                              End Sub
         AddHandler viewer.Connected, Sub(s, e) log.Items.Add("customer connected")
         AddHandler viewer.Disconnected, Sub(s, e) log.Items.Add("customer disconnected")
         AddHandler viewer.ThrowErrorsBack, Sub(m) log.Items.Add("error: " & m)
