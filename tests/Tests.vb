@@ -36,7 +36,7 @@ Module Tests
             Run("cmdConnect's connect: to the agent, and nothing listening", AddressOf ConnectToAgent)
             Run("agent's disconnect command ends the session", AddressOf AgentDisconnectCommand)
             Run("framing: wrong magic, short frame", AddressOf FramingErrors)
-            Run("files both ways on the data channel; reject, cancel at session end", AddressOf FilesBothWays)
+            Run("files, error logs and a picture on the data channel; reject, cancel at session end", AddressOf FilesBothWays)
             Run("received file: wrong hash fails, bad offer rejected", AddressOf ReceiveChecks)
         Finally
             web.Kill()
@@ -236,6 +236,10 @@ Module Tests
                           Return If(IO.File.Exists(got) AndAlso IO.File.ReadAllBytes(got).SequenceEqual(data), name, Nothing)
                       End Function
         Check(sendOne(chat.FileTx) IsNot Nothing, "customer's file arrives whole")
+        Dim received = agentTx.TransferLog.Count
+        GetType(frmChat).GetMethod("SendErrorLogs", Hidden).Invoke(chat, {New Button})
+        Check(WaitFor(Function() agentTx.TransferLog.Count > received AndAlso agentTx.TransferLog.Last().Contains("오류기록_")), "error log pack sent")
+        Check(chat.FileTx.SendImage(New Bitmap(40, 30)) AndAlso WaitFor(Function() agentTx.TransferLog.Last().Contains("받은 그림")), "picture sent")
         AcceptOffers = True
         Check(sendOne(agentTx) IsNot Nothing, "agent's file accepted on IncomingOfferForm and saved")
         AcceptOffers = False
