@@ -381,14 +381,14 @@ Partial Public Class frmChat
                 Dim myHTML As String = coll(0).OuterHtml  'HTML 코드 수집
                 Dim chatsavepath As String = GetChatSavePath()
 
-                Dim filepath As String = chatsavepath & "\" & Date.Today.ToShortDateString & ".htm"
+                Dim filepath As String = chatsavepath & "\" & Date.Today.ToString("yyyy-MM-dd") & ".htm"
 
                 Dim i As Integer = 0
                 ' If the plain name and the (1) name both already exist, the loop ends on the (2)
                 ' name, so earlier saves from the same day are never overwritten.
                 While (System.IO.File.Exists(filepath))
                     i += 1 '같은 날짜의 파일이 존재하면 파일이름끝에 (1),(2),(3) 같은 형태로 일련번호 더해주기
-                    filepath = String.Format(chatsavepath & "\" & Date.Today.ToShortDateString & "({0}).htm", i)
+                    filepath = String.Format(chatsavepath & "\" & Date.Today.ToString("yyyy-MM-dd") & "({0}).htm", i)
                 End While
 
                 System.IO.File.WriteAllText(filepath, myHTML, System.Text.Encoding.UTF8)

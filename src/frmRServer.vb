@@ -328,11 +328,11 @@ Public Class frmRServer
             End If
         Catch ex As Exception
         End Try
-        Dim FileNameVideo As String = SavePath + "\" + Date.Today.ToShortDateString + ".mp4"
+        Dim FileNameVideo As String = SavePath + "\" + Date.Today.ToString("yyyy-MM-dd") + ".mp4"
         Dim cnt As Int32
         Do Until IO.File.Exists(FileNameVideo) = False
             cnt += 1
-            FileNameVideo = String.Format(SavePath + "\" + Date.Today.ToShortDateString + "-{0}.mp4", Format(cnt, "00"))
+            FileNameVideo = String.Format(SavePath + "\" + Date.Today.ToString("yyyy-MM-dd") + "-{0}.mp4", Format(cnt, "00"))
         Loop
 
         Return FileNameVideo
@@ -499,9 +499,8 @@ Public Class frmRServer
             Case Else
                 If IsNothing(ChatForm) OrElse ChatForm.WindowState <> FormWindowState.Normal Then
                     cmdChat_Click(cmdChat, EventArgs.Empty)
-                Else
-                    ChatForm.UpdateChat(AgentName, aMessage)
                 End If
+                If ChatForm IsNot Nothing Then ChatForm.ShowIncoming(AgentName, aMessage)
                 Exit Sub
         End Select
 

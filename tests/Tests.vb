@@ -38,6 +38,7 @@ Module Tests
             Run("framing: wrong magic, short frame", AddressOf FramingErrors)
             Run("files, error logs and a picture on the data channel; reject, cancel at session end", AddressOf FilesBothWays)
             Run("received file: wrong hash fails, bad offer rejected", AddressOf ReceiveChecks)
+            Run("chat: first message, typed line, empty input, closing while connected", AddressOf ChatWithAgent)
         Finally
             web.Kill()
         End Try
@@ -152,8 +153,9 @@ Module Tests
 
     ' frmRServer with the handles its shown form would have (without its service-check dialog),
     ' connected by cmdConnect to the agent listed by the web service, or to one on the given port.
-    Private Function Customer(Optional port As Integer = 0) As frmRServer
+    Private Function Customer(Optional port As Integer = 0, Optional firstMessage As String = "") As frmRServer
         Dim main As New frmRServer
+        main.Controls.Find("txtInitMsg", True)(0).Text = firstMessage
         Dim lv = CType(main.Controls.Find("lvAgent", True)(0), ListView)
         For Each c As Control In {main, lv, CType(RServerProperty().GetValue(main), Control)}
             c.Handle.ToString()
@@ -223,7 +225,7 @@ Module Tests
         viewer.Initialize(True, False, "127.0.0.1", 5964, 0)
         viewer.Connect()
         Dim main = Customer(5964)
-        Dim chat = CType(GetType(frmRServer).GetField("ChatForm", Hidden).GetValue(main), frmChat)
+        Dim chat = ChatOf(main)
         Check(WaitFor(Function() chat.FileTx IsNot Nothing AndAlso chat.FileTx.PeerSupports AndAlso agentTx.PeerSupports), "data channel open on both sides")
         Dim folder = FileTransfer.GetReceiveFolder()
         Dim sendOne = Function(from As FileTransfer) As String
@@ -267,6 +269,31 @@ Module Tests
         Check(WaitFor(Function() sent.Contains("ftx:accept|A")), "accepted")
         ftx.HandleMessage("ftx:end|A|00")
         Check(sent.Last() = "ftx:fail|A|hash" AndAlso Not ftx.IsBusy, "wrong hash: fail answered")
+    End Sub
+
+    Private Function ChatOf(main As frmRServer) As frmChat
+        Return CType(GetType(frmRServer).GetField("ChatForm", Hidden).GetValue(main), frmChat)
+    End Function
+
+    ' Last: closing the chat while connected ends the program (Application.Exit).
+    Sub ChatWithAgent()
+        Dim viewer As New JRemoteViewer2, got As New List(Of String)
+        AddHandler viewer.ReceiveChatMessage, Sub(s, m) got.Add(m)
+        viewer.Initialize(True, False, "127.0.0.1", 5965, 0)
+        viewer.Connect()
+        Dim main = Customer(5965, "first question")
+        Dim chat = ChatOf(main)
+        Check(WaitFor(Function() got.Contains("first question"), 20), "first message sent at Shown")
+        Dim input = chat.Controls.Find("txtMsg", True)(0)
+        For Each line In {"  ", "a typed line"}
+            input.Text = line
+            GetType(frmChat).GetMethod("cmdSendMsg_Click", Hidden).Invoke(chat, {Nothing, EventArgs.Empty})
+        Next
+        Check(WaitFor(Function() got.Contains("a typed line")) AndAlso Not got.Contains("  ") AndAlso input.Text = "", "typed line sent, empty input not")
+        Dim asked = Dialogs.Count
+        DisconnectedByAgent = False
+        chat.Close()
+        Check(Dialogs.Count > asked AndAlso WaitFor(Function() got.Contains("end:")) AndAlso Not chat.RServer.IsStarted, "closing asks, sends end: and stops RServer")
     End Sub
 
 End Module
