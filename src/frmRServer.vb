@@ -291,7 +291,7 @@ Public Class frmRServer
         Try
             If IsNothing(sc) Then '第一次顯示 frmmark, 以後不再接收參數sc
                 If IsNothing(frmMark) Then
-                    frmMark = New frmOnSupport()
+                    frmMark = New SupportBadge()
                     AddHandler frmMark.FormClosed, AddressOf MarkClosed
                 End If
                 frmMark.TopMost = True

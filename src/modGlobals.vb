@@ -58,9 +58,8 @@ Public Module modGlobals
         Cursor.Current = Cursors.Default
     End Sub
 
-    ' True when f is the active window of this program.
     Public Function IsMeOnTop(f As Form) As Boolean
-        Return Form.ActiveForm Is f
+        Return Attention.IsOnTop(f)
     End Function
 
 End Module

@@ -38,6 +38,7 @@ Module Tests
             Run("framing: wrong magic, short frame", AddressOf FramingErrors)
             Run("files, error logs and a picture on the data channel; reject, cancel at session end", AddressOf FilesBothWays)
             Run("received file: wrong hash fails, bad offer rejected", AddressOf ReceiveChecks)
+            Run("screen recording: grows while recording, closed on stop", AddressOf Recording)
             Run("chat: first message, typed line, empty input, closing while connected", AddressOf ChatWithAgent)
         Finally
             web.Kill()
@@ -271,8 +272,24 @@ Module Tests
         Check(sent.Last() = "ftx:fail|A|hash" AndAlso Not ftx.IsBusy, "wrong hash: fail answered")
     End Sub
 
+    Sub Recording()
+        Dim main As New frmRServer, before = IO.Directory.GetFiles(GetChatSavePath(), "*.mp4")
+        CallForm(main, "StartScreenRecord")
+        Dim file = IO.Directory.GetFiles(GetChatSavePath(), "*.mp4").Except(before).Single()
+        Dim size = Function() New IO.FileInfo(file).Length
+        Check(WaitFor(Function() size() > 0), "first frame written")
+        Dim first = size()
+        Check(WaitFor(Function() size() > first), "file grows")
+        CallForm(main, "StopScreenRecord")
+        IO.File.Open(file, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
+        IO.File.Delete(file)
+    End Sub
+
+    ' The chat that OnSupportConnected opens.
     Private Function ChatOf(main As frmRServer) As frmChat
-        Return CType(GetType(frmRServer).GetField("ChatForm", Hidden).GetValue(main), frmChat)
+        Dim field = GetType(frmRServer).GetField("ChatForm", Hidden)
+        WaitFor(Function() field.GetValue(main) IsNot Nothing)
+        Return CType(field.GetValue(main), frmChat)
     End Function
 
     ' Last: closing the chat while connected ends the program (Application.Exit).
