@@ -339,7 +339,8 @@ Public Class frmRServer
     End Function
 
     Private Sub RServer_JRemoteServerClosed(sender As Object, e As EventArgs) Handles RServer.Closed
-        If ChatForm IsNot Nothing AndAlso ChatForm.FileTx IsNot Nothing Then ChatForm.FileTx.ResetForNewSession()
+        ChatForm?.FileTx?.ResetForNewSession()
+        ChatForm?.CoWatch?.PrimaryLeft()
         If DisconnectForChangeAgent = False Then
             If Me.WindowState <> FormWindowState.Normal Then
                 Me.WindowState = FormWindowState.Normal
@@ -419,7 +420,7 @@ Public Class frmRServer
 #Disable Warning IDE1006 ' 命名樣式
     Private Sub RServer_ReceiveChatMessage(aSender As Object, aMessage As String) Handles RServer.ReceiveChatMessage
 #Enable Warning IDE1006 ' 命名樣式
-        If ChatForm IsNot Nothing AndAlso ChatForm.FileTx IsNot Nothing AndAlso ChatForm.FileTx.HandleMessage(aMessage) Then Exit Sub
+        If ChatForm?.FileTx?.HandleMessage(aMessage) OrElse ChatForm?.CoWatch?.HandlePrimaryMessage(aMessage) Then Exit Sub
         Dim stCommand As String = If(aMessage.LastIndexOf("^_50_'t_") > 4, aMessage.Substring(0, aMessage.LastIndexOf("^_50_'t_") - 4), "")
         Select Case stCommand
             Case "{$$(^_50_'t_)$$}control_command"
@@ -500,7 +501,8 @@ Public Class frmRServer
                 If IsNothing(ChatForm) OrElse ChatForm.WindowState <> FormWindowState.Normal Then
                     cmdChat_Click(cmdChat, EventArgs.Empty)
                 End If
-                If ChatForm IsNot Nothing Then ChatForm.ShowIncoming(AgentName, aMessage)
+                ChatForm?.ShowIncoming(AgentName, aMessage)
+                ChatForm?.CoWatch?.RelayPrimaryChat(aMessage)
                 Exit Sub
         End Select
 
@@ -529,6 +531,11 @@ Public Class frmRServer
                 AddHandler .FileTx.ChannelRequested, AddressOf FileTx_ChannelRequested
                 AddHandler .FileTx.Notice, AddressOf ChatForm.AddNotice
                 AddHandler .FileTx.ImageMessage, AddressOf ChatForm.AddImage
+                .CoWatch = New CoWatchHost(Me, "HelpMe")
+                .CoWatch.SendToPrimary = AddressOf RServer.SendMessage
+                .CoWatch.PrimaryName = Function() AgentName
+                AddHandler .CoWatch.GuestChat, AddressOf ChatForm.ShowIncoming
+                AddHandler .CoWatch.Notice, AddressOf ChatForm.AddNotice
             End With
             ChatForm.InitMsg = If(Object.Equals(txtInitMsg.Tag, txtInitMsg.Text), "", txtInitMsg.Text)
             ChatForm.Show()
@@ -554,7 +561,8 @@ Public Class frmRServer
 
     Private Sub ChatForm_Closed(sender As Object, e As EventArgs)
         Try
-            If IsNothing(ChatForm) = False AndAlso ChatForm.FileTx IsNot Nothing Then ChatForm.FileTx.Dispose()
+            ChatForm?.FileTx?.Dispose()
+            ChatForm?.CoWatch?.Dispose()
             If IsNothing(ChatForm) = False Then ChatForm.Dispose()
         Catch ex As Exception
         End Try
@@ -631,6 +639,7 @@ Public Class frmRServer
         Timer1.Enabled = False
         ControlEnabled(False)
         lvAgent.FocusedItem.SubItems(1).Text = "支援中"
+        ChatForm?.CoWatch?.PrimaryReturned()
         MarkOnSupport(Nothing)
         RServer.SendMessage("customer_info^_50_'t_" & Cusbiznumber & "^_50_'t_" & Cussubnumber & "^_50_'t_" & CusCompanyname & "^_50_'t_" & CusName)
         Threading.Thread.Sleep(500)

@@ -26,7 +26,13 @@ Module Tests
                                     Next
                                 End Sub
         closer.Start()
-        Dim web = Process.Start("mono", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/WebService/bin/Debug/net48/WebService.exe"))
+        Dim stub = Function(name As String) Process.Start("mono", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/" & name & "/bin/Debug/net48/" & name & ".exe"))
+        Dim web = stub("WebService"), rendezvous = stub("Rendezvous")
+        ' The P2P rendezvous setting points at this machine.
+        Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\LanvibexCS\Rendezvous")
+            k.SetValue("Host", "127.0.0.1")
+            k.SetValue("Port", "7443")
+        End Using
         Threading.Thread.Sleep(2000)
         Try
             Run("agent list from the web service", AddressOf AgentListFromService)
@@ -39,9 +45,13 @@ Module Tests
             Run("files, error logs and a picture on the data channel; reject, cancel at session end", AddressOf FilesBothWays)
             Run("received file: wrong hash fails, bad offer rejected", AddressOf ReceiveChecks)
             Run("screen recording: grows while recording, closed on stop", AddressOf Recording)
+            Run("co-watch messages: round trip, bad add, plain chat", AddressOf CoWatchMessages)
+            Run("co-watch guest: added, chat relayed, removed; kept when the primary leaves", AddressOf CoWatchGuest)
+            Run("P2P pairing through the rendezvous stand-in", AddressOf P2PPairing)
             Run("chat: first message, typed line, empty input, closing while connected", AddressOf ChatWithAgent)
         Finally
             web.Kill()
+            rendezvous.Kill()
         End Try
         Console.WriteLine("{0} passed, {1} failed", Passed, Failed)
         Environment.Exit(If(Failed = 0, 0, 1))
@@ -283,6 +293,57 @@ Module Tests
         CallForm(main, "StopScreenRecord")
         IO.File.Open(file, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
         IO.File.Delete(file)
+    End Sub
+
+    Sub CoWatchMessages()
+        Dim fields = {"chat", "A/B %", CoWatchProto.EncodeText("줄" & vbCrLf & "둘")}
+        Dim back = CoWatchProto.Parse(CoWatchProto.Build(fields))
+        Check(back.SequenceEqual(fields) AndAlso CoWatchProto.DecodeText(back(2)) = "줄" & vbCrLf & "둘", "round trip")
+        Check(CoWatchProto.Parse("hello") Is Nothing AndAlso CoWatchProto.DecodeText("%%") = "", "not co-watch, bad text")
+        Dim sent As New List(Of String), host As New CoWatchHost(New Form, "HelpMe") With {.SendToPrimary = AddressOf sent.Add}
+        Check(host.HandlePrimaryMessage(CoWatchProto.Build("add", "agent", "view", "X", "127.0.0.1", "abc", "")) AndAlso
+              sent.Single() = CoWatchProto.Build("state", "X", "failed", "상담원 정보가 올바르지 않음"), "bad port reported as failed")
+        Check(Not host.HandlePrimaryMessage("plain chat"), "chat passes through")
+    End Sub
+
+    Sub CoWatchGuest()
+        Dim primary As New JRemoteViewer2, guest As New JRemoteViewer2, toPrimary As New List(Of String), toGuest As New List(Of String)
+        AddHandler primary.ReceiveChatMessage, Sub(s, m) toPrimary.Add(m)
+        AddHandler guest.ReceiveChatMessage, Sub(s, m) toGuest.Add(m)
+        primary.Initialize(True, False, "127.0.0.1", 5966, 0)
+        primary.Connect()
+        guest.Initialize(True, False, "127.0.0.1", 5967, 0)
+        guest.Connect()
+        Dim chat = ChatOf(Customer(5966))
+        Dim add = CoWatchProto.Build("add", "agent", "view", "Agent Lee", "127.0.0.1", "5967", "")
+        primary.SendMessage(add)
+        Check(WaitFor(Function() toGuest.Contains(CoWatchProto.Build("guest", "view", "Agent Kim")) AndAlso toPrimary.Contains(CoWatchProto.Build("state", "Agent Lee", "joined", "view")), 20), "guest connected, primary told")
+        guest.SendMessage("hello from the guest")
+        Check(WaitFor(Function() toPrimary.Contains(CoWatchProto.Build("chat", "Agent Lee", CoWatchProto.EncodeText("hello from the guest")))), "guest chat relayed to the primary")
+        primary.SendMessage(CoWatchProto.Build("remove", "Agent Lee"))
+        Check(WaitFor(Function() toGuest.Contains("end:") AndAlso toPrimary.Contains(CoWatchProto.Build("state", "Agent Lee", "left", ""))), "guest removed")
+        primary.SendMessage(add)
+        Check(WaitFor(Function() chat.CoWatch.HasActiveGuests, 20), "guest added again")
+        primary.Disconnect()
+        Check(WaitFor(Function() CBool(GetType(frmChat).GetMethod("LinkUp", Hidden).Invoke(chat, Nothing)) AndAlso Not chat.RServer.IsStarted), "primary gone, the guest keeps the link")
+        chat.CoWatch.StopAll()
+        guest.Disconnect()
+    End Sub
+
+    Sub P2PPairing()
+        Dim target As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        target.Start()
+        Dim port = CType(target.LocalEndpoint, IPEndPoint).Port, id = P2PIds.AgentId("Agent Lee", port)
+        Dim waiter = P2PWaiter.Start(id, "HelpMe", "127.0.0.1", port)
+        Check(WaitFor(Function() waiter.Registered), "waiter registered")
+        Dim join = P2PJoin.ConnectBest("127.0.0.1", id, "HelpMe", 1, 6000)
+        Check(join.Ok, "paired: " & join.ErrorText)
+        Dim c As New Sockets.TcpClient("127.0.0.1", join.LocalPort)
+        c.GetStream().Write(New Byte() {1, 2, 3}, 0, 3)
+        Dim s = target.AcceptSocket(), got(2) As Byte
+        s.ReceiveTimeout = 5000
+        Check(Proto.ReadWithin(s, got, 3, 5000) = 3 AndAlso got(2) = 3, "bytes through the peer link")
+        c.Close() : join.Dispose() : waiter.Stop() : target.Stop()
     End Sub
 
     ' The chat that OnSupportConnected opens.

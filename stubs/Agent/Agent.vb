@@ -3,6 +3,8 @@
 ' of the online agent in stubs/WebService/agents.txt), shows the customer's screen and chat, and
 ' sends chat lines and the commands that frmRServer handles. Files go both ways through the
 ' project's FileTransfer on the side DataChannel it asks for once the customer's info arrives.
+' "Co-watch" picks another agent from the web service's list (CoWatchViewerState.Pick) and sends
+' the customer the add or remove command; the customer's co-watch reports are logged.
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports HelpMe
@@ -42,9 +44,21 @@ Module Agent
                                          End Using
                                      End Sub
         bar.Controls.Add(fileButton)
+        Dim coWatch As New CoWatchViewerState
+        Dim coButton As New Button With {.Text = "Co-watch", .AutoSize = True}
+        AddHandler coButton.Click, Sub()
+                                       Dim m = coWatch.Pick(f, Function() If(New AgentInfo().AgentList, New Dictionary(Of Integer, String())).Values.Select(
+                                           Function(a) New CoWatchAgent With {.Name = a(0), .Kind = "agent", .Ip = a(2), .Port = CInt(a(3))}).ToList())
+                                       If m Is Nothing Then Return
+                                       viewer.SendMessage(m)
+                                       log.Items.Add("> " & m)
+                                   End Sub
+        bar.Controls.Add(coButton)
         AddHandler viewer.ReceiveChatMessage, Sub(s, m)
                                                   If ftx.HandleMessage(m) Then Return
                                                   log.Items.Add("< " & m)
+                                                  Dim note = coWatch.Handle(m, False)
+                                                  If note <> "" Then log.Items.Add(note)
                                                   If Not m.StartsWith("customer_info") Then Return
                                                   Dim token As String = DataChannel.NewToken()
                                                   DataChannel.AcceptAsync(DataChannel.FindViewerListener(viewer), token, 10000, f, Sub(ch) ftx.Channel = ch)
