@@ -47,7 +47,7 @@ Module Tests
             Run("screen recording: grows while recording, closed on stop", AddressOf Recording)
             Run("co-watch messages: round trip, bad add, plain chat", AddressOf CoWatchMessages)
             Run("co-watch guest: added, chat relayed, removed; kept when the primary leaves", AddressOf CoWatchGuest)
-            Run("P2P pairing through the rendezvous stand-in", AddressOf P2PPairing)
+            Run("P2P pairing through the rendezvous stand-in: a co-watch guest over the peer link", AddressOf P2PPairing)
             Run("chat: first message, typed line, empty input, closing while connected", AddressOf ChatWithAgent)
         Finally
             web.Kill()
@@ -330,20 +330,22 @@ Module Tests
         guest.Disconnect()
     End Sub
 
+    ' Nothing listens on the guest's listed port 5969; its viewer on 5968 waits for peers under that
+    ' port's id, so only the peer link through the rendezvous stand-in reaches it.
     Sub P2PPairing()
-        Dim target As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        target.Start()
-        Dim port = CType(target.LocalEndpoint, IPEndPoint).Port, id = P2PIds.AgentId("Agent Lee", port)
-        Dim waiter = P2PWaiter.Start(id, "HelpMe", "127.0.0.1", port)
+        Dim guest As New JRemoteViewer2, toGuest As New List(Of String), reports As New List(Of String), owner As New Form
+        AddHandler guest.ReceiveChatMessage, Sub(s, m) toGuest.Add(m)
+        guest.Initialize(True, False, "127.0.0.1", 5968, 0)
+        guest.Connect()
+        Dim waiter = P2PWaiter.Start(P2PIds.AgentId("Agent Park", 5969), "HelpMe", "127.0.0.1", 5968)
         Check(WaitFor(Function() waiter.Registered), "waiter registered")
-        Dim join = P2PJoin.ConnectBest("127.0.0.1", id, "HelpMe", 1, 6000)
-        Check(join.Ok, "paired: " & join.ErrorText)
-        Dim c As New Sockets.TcpClient("127.0.0.1", join.LocalPort)
-        c.GetStream().Write(New Byte() {1, 2, 3}, 0, 3)
-        Dim s = target.AcceptSocket(), got(2) As Byte
-        s.ReceiveTimeout = 5000
-        Check(Proto.ReadWithin(s, got, 3, 5000) = 3 AndAlso got(2) = 3, "bytes through the peer link")
-        c.Close() : join.Dispose() : waiter.Stop() : target.Stop()
+        owner.Handle.ToString()
+        Dim host As New CoWatchHost(owner, "HelpMe") With {.SendToPrimary = AddressOf reports.Add}
+        host.HandlePrimaryMessage(CoWatchProto.Build("add", "agent", "view", "Agent Park", "127.0.0.1", "5969", ""))
+        Check(WaitFor(Function() reports.Contains(CoWatchProto.Build("state", "Agent Park", "joined", "view")) AndAlso toGuest.Contains(CoWatchProto.Build("guest", "view", "")), 25), "guest joined over the peer link")
+        host.Dispose()
+        waiter.Stop()
+        guest.Disconnect()
     End Sub
 
     ' The chat that OnSupportConnected opens.
