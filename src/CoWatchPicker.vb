@@ -15,12 +15,7 @@ Public Class CoWatchPicker
     End Sub
 
     Public Sub New(loadAgents As Func(Of List(Of CoWatchAgent)), watchers As Dictionary(Of String, String), pullMode As Boolean)
-        Text = If(pullMode, "제어권 가져오기", "함께보기")
-        FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        ClientSize = New Size(300, 250)
+        SmallDialog.SetUp(Me, If(pullMode, "제어권 가져오기", "함께보기"), New Size(300, 250))
         Dim agents As List(Of CoWatchAgent) = If(loadAgents(), New List(Of CoWatchAgent))
         Dim lstAgents As New ListBox() With {.Location = New Point(12, 12), .Size = New Size(276, 160)}
         For Each a In agents

@@ -23,11 +23,7 @@ Public Class TransferProgressForm
 
     Public Sub New(isOutgoing As Boolean, name As String, size As Long)
         mSize = size
-        Text = If(isOutgoing, "파일 보내기", "파일 받기")
-        FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        ClientSize = New Size(360, 144)
+        SmallDialog.SetUp(Me, If(isOutgoing, "파일 보내기", "파일 받기"), New Size(360, 144))
         lblName.Text = name & " (" & Format(size / 1024.0, "#,##0.#") & " KB)"
         Controls.AddRange(New Control() {lblName, lblStatus, pbProgress, cmdOpen, cmdCancel})
         AddHandler cmdCancel.Click, Sub() If mFinished Then Close() Else RaiseEvent CancelRequested()
@@ -75,12 +71,7 @@ Public Class FileSendConfirmForm
     End Property
 
     Public Sub New(files As List(Of String), folderCount As Integer)
-        Text = "파일 보내기"
-        FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        ClientSize = New Size(360, 132)
+        SmallDialog.SetUp(Me, "파일 보내기", New Size(360, 132))
         Dim total = files.Sum(Function(f)
                                   Try
                                       Return New FileInfo(f).Length
@@ -107,12 +98,7 @@ Public Class IncomingOfferForm
     Inherits Form
 
     Public Sub New(peerLabel As String, name As String, size As Long)
-        Text = "파일 받기"
-        FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        ClientSize = New Size(360, 110)
+        SmallDialog.SetUp(Me, "파일 받기", New Size(360, 110))
         Dim info As New Label() With {.AutoSize = False, .Location = New Point(12, 12), .Size = New Size(336, 52),
             .Text = String.Format("{0}이(가) 파일을 보내려 합니다.{1}{2} ({3})", peerLabel, vbCrLf, name, FileTransfer.FormatSize(size))}
         Dim accept As New Button() With {.Text = "받기", .DialogResult = DialogResult.OK, .Location = New Point(182, 72), .Size = New Size(80, 28)}
@@ -126,3 +112,16 @@ Public Class IncomingOfferForm
         If Not IsDisposed Then Close()
     End Sub
 End Class
+
+' The fixed frame that these small windows and CoWatchPicker share: no resizing, no minimize or
+' maximize, centred over the owner when shown as a dialog.
+Friend Module SmallDialog
+    Friend Sub SetUp(f As Form, title As String, clientSize As Size)
+        f.Text = title
+        f.FormBorderStyle = FormBorderStyle.FixedDialog
+        f.MaximizeBox = False
+        f.MinimizeBox = False
+        f.StartPosition = FormStartPosition.CenterParent
+        f.ClientSize = clientSize
+    End Sub
+End Module

@@ -162,6 +162,15 @@ Module Tests
         f.Close()
     End Sub
 
+    ' An agent's viewer listening on the port; the lines it receives go to got.
+    Private Function Agent(port As Integer, got As List(Of String)) As JRemoteViewer2
+        Dim viewer As New JRemoteViewer2
+        AddHandler viewer.ReceiveChatMessage, Sub(s, m) got.Add(m)
+        viewer.Initialize(True, False, "127.0.0.1", port, 0)
+        viewer.Connect()
+        Return viewer
+    End Function
+
     ' frmRServer with the handles its shown form would have (without its service-check dialog),
     ' connected by cmdConnect to the agent listed by the web service, or to one on the given port.
     Private Function Customer(Optional port As Integer = 0, Optional firstMessage As String = "") As frmRServer
@@ -181,11 +190,9 @@ Module Tests
     End Function
 
     Sub ConnectToAgent()
-        Dim viewer As New JRemoteViewer2, got As New List(Of String), info As ServerInfoEventArgs = Nothing
-        AddHandler viewer.ReceiveChatMessage, Sub(s, m) got.Add(m)
+        Dim got As New List(Of String), info As ServerInfoEventArgs = Nothing
+        Dim viewer = Agent(5950, got)
         AddHandler viewer.ReceivServerInfo, Sub(s, e) info = e
-        viewer.Initialize(True, False, "127.0.0.1", 5950, 0)
-        viewer.Connect()
         Dim main = Customer()
         Check(CType(RServerProperty().GetValue(main), JRemoteServer2).IsRunning, "connected within the wait")
         Check(WaitFor(Function() info IsNot Nothing AndAlso got.Any(Function(m) m.StartsWith("customer_info^_50_'t_"))), "server info and customer_info reach the agent")
@@ -224,7 +231,7 @@ Module Tests
 
     ' The agent's side asks for the data channel on its viewer's listener once the customer's info arrives.
     Sub FilesBothWays()
-        Dim viewer As New JRemoteViewer2, agentForm As New Form, cancelled As Boolean
+        Dim viewer = Agent(5964, New List(Of String)), agentForm As New Form, cancelled As Boolean
         agentForm.Handle.ToString()
         Dim agentTx As New FileTransfer(AddressOf viewer.SendMessage, agentForm, "customer")
         AddHandler viewer.ReceiveChatMessage, Sub(s, m)
@@ -233,8 +240,6 @@ Module Tests
                                                   DataChannel.AcceptAsync(DataChannel.FindViewerListener(viewer), token, 10000, agentForm, Sub(ch) agentTx.Channel = ch)
                                                   agentTx.RequestChannel(token)
                                               End Sub
-        viewer.Initialize(True, False, "127.0.0.1", 5964, 0)
-        viewer.Connect()
         Dim main = Customer(5964)
         Dim chat = ChatOf(main)
         Check(WaitFor(Function() chat.FileTx IsNot Nothing AndAlso chat.FileTx.PeerSupports AndAlso agentTx.PeerSupports), "data channel open on both sides")
@@ -307,13 +312,8 @@ Module Tests
     End Sub
 
     Sub CoWatchGuest()
-        Dim primary As New JRemoteViewer2, guest As New JRemoteViewer2, toPrimary As New List(Of String), toGuest As New List(Of String)
-        AddHandler primary.ReceiveChatMessage, Sub(s, m) toPrimary.Add(m)
-        AddHandler guest.ReceiveChatMessage, Sub(s, m) toGuest.Add(m)
-        primary.Initialize(True, False, "127.0.0.1", 5966, 0)
-        primary.Connect()
-        guest.Initialize(True, False, "127.0.0.1", 5967, 0)
-        guest.Connect()
+        Dim toPrimary As New List(Of String), toGuest As New List(Of String)
+        Dim primary = Agent(5966, toPrimary), guest = Agent(5967, toGuest)
         Dim chat = ChatOf(Customer(5966))
         Dim add = CoWatchProto.Build("add", "agent", "view", "Agent Lee", "127.0.0.1", "5967", "")
         primary.SendMessage(add)
@@ -333,10 +333,8 @@ Module Tests
     ' Nothing listens on the guest's listed port 5969; its viewer on 5968 waits for peers under that
     ' port's id, so only the peer link through the rendezvous stand-in reaches it.
     Sub P2PPairing()
-        Dim guest As New JRemoteViewer2, toGuest As New List(Of String), reports As New List(Of String), owner As New Form
-        AddHandler guest.ReceiveChatMessage, Sub(s, m) toGuest.Add(m)
-        guest.Initialize(True, False, "127.0.0.1", 5968, 0)
-        guest.Connect()
+        Dim toGuest As New List(Of String), reports As New List(Of String), owner As New Form
+        Dim guest = Agent(5968, toGuest)
         Dim waiter = P2PWaiter.Start(P2PIds.AgentId("Agent Park", 5969), "HelpMe", "127.0.0.1", 5968)
         Check(WaitFor(Function() waiter.Registered), "waiter registered")
         owner.Handle.ToString()
@@ -357,10 +355,8 @@ Module Tests
 
     ' Last: closing the chat while connected ends the program (Application.Exit).
     Sub ChatWithAgent()
-        Dim viewer As New JRemoteViewer2, got As New List(Of String)
-        AddHandler viewer.ReceiveChatMessage, Sub(s, m) got.Add(m)
-        viewer.Initialize(True, False, "127.0.0.1", 5965, 0)
-        viewer.Connect()
+        Dim got As New List(Of String)
+        Dim viewer = Agent(5965, got)
         Dim main = Customer(5965, "first question")
         Dim chat = ChatOf(main)
         Check(WaitFor(Function() got.Contains("first question"), 20), "first message sent at Shown")
