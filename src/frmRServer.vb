@@ -316,6 +316,7 @@ Public Class frmRServer
     Private Sub MarkClosed(sender As Object, e As EventArgs)
         CType(sender, Form).Dispose()
         Me.Tag = Nothing
+        frmMark = Nothing
     End Sub
 
     Private Function GetRecordFileName() As String
@@ -646,7 +647,7 @@ Public Class frmRServer
         cmdChat_Click(cmdChat, EventArgs.Empty)
         If IsSupportScreenRecord() Then
             If IsNothing(SR) = False Then
-                SR = Nothing
+                StopScreenRecord()
             End If
             SR = ScreenRecorderLib.Recorder.CreateRecorder()
             SR.Record(GetRecordFileName())

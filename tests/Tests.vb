@@ -45,6 +45,7 @@ Module Tests
             Run("files, error logs and a picture on the data channel; reject, cancel at session end", AddressOf FilesBothWays)
             Run("received file: wrong hash fails, bad offer rejected", AddressOf ReceiveChecks)
             Run("screen recording: grows while recording, closed on stop", AddressOf Recording)
+            Run("hand-over to another agent: the earlier recording stops, the new one grows", AddressOf HandOverRecording)
             Run("co-watch messages: round trip, bad add, plain chat", AddressOf CoWatchMessages)
             Run("co-watch guest: added, chat relayed, removed; kept when the primary leaves", AddressOf CoWatchGuest)
             Run("P2P pairing through the rendezvous stand-in: a co-watch guest over the peer link", AddressOf P2PPairing)
@@ -77,6 +78,11 @@ Module Tests
 
     Private Sub CallForm(main As frmRServer, name As String, ParamArray args As Object())
         GetType(frmRServer).GetMethod(name, Hidden).Invoke(main, args)
+    End Sub
+
+    ' The main form's Disconnect button, as a user's click ends the session.
+    Private Sub Disconnect(main As frmRServer)
+        CallForm(main, "cmdDisconnect_Click", Nothing, EventArgs.Empty)
     End Sub
 
     Private Function RServerProperty() As PropertyInfo
@@ -196,6 +202,15 @@ Module Tests
         Dim main = Customer()
         Check(CType(RServerProperty().GetValue(main), JRemoteServer2).IsRunning, "connected within the wait")
         Check(WaitFor(Function() info IsNot Nothing AndAlso got.Any(Function(m) m.StartsWith("customer_info^_50_'t_"))), "server info and customer_info reach the agent")
+        Dim badges = Function() Application.OpenForms.OfType(Of SupportBadge)().Count()
+        Check(badges() = 1, "on-support marker shown")
+        Disconnect(main)
+        Check(badges() = 0 AndAlso WaitFor(Function() got.Contains("end:")), "end: sent, marker closed")
+        CallForm(main, "cmdRefresh_Click", Nothing, EventArgs.Empty)
+        CallForm(main, "cmdConnect_Click", Nothing, EventArgs.Empty)
+        Check(CType(RServerProperty().GetValue(main), JRemoteServer2).IsRunning AndAlso badges() = 1, "connected again, marker shown again")
+        Disconnect(main)
+        Check(badges() = 0, "marker closed again")
         viewer.Disconnect()
         Dim shown = Dialogs.Count
         CallForm(New frmRServer, "ConnectToRemoteComputer", "Agent Kim", "127.0.0.1", 5999)
@@ -273,6 +288,7 @@ Module Tests
         Dim pending = IO.Path.Combine(IO.Path.GetTempPath(), "ftx-test.txt")
         IO.File.WriteAllText(pending, "x")
         Check(chat.FileTx.SendFile(pending) AndAlso WaitFor(Function() cancelled), "pending send cancelled when the session ends")
+        Disconnect(main)
     End Sub
 
     Sub ReceiveChecks()
@@ -296,8 +312,40 @@ Module Tests
         Dim first = size()
         Check(WaitFor(Function() size() > first), "file grows")
         CallForm(main, "StopScreenRecord")
+        Dim stopped = size()
+        Check(Not WaitFor(Function() size() > stopped, 1.5), "no growth after the stop")
         IO.File.Open(file, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
         IO.File.Delete(file)
+    End Sub
+
+    ' Recording on, as where the OS version reads above 7; the agent hands the customer over to Agent Lee.
+    Sub HandOverRecording()
+        Dim os = GetType(Environment).GetField("os", BindingFlags.NonPublic Or BindingFlags.Static), was = Environment.OSVersion
+        os.SetValue(Nothing, New OperatingSystem(PlatformID.Unix, New Version(7, 3)))
+        Dim before = IO.Directory.GetFiles(GetChatSavePath(), "*.mp4"), toLee As New List(Of String)
+        Dim files = Function() IO.Directory.GetFiles(GetChatSavePath(), "*.mp4").Except(before).ToArray()
+        Dim size = Function(f As String) New IO.FileInfo(f).Length
+        Dim kim = Agent(5970, New List(Of String)), lee = Agent(5971, toLee)
+        Try
+            Dim main = Customer(5970)
+            Check(WaitFor(Function() files().Length = 1), "first session records")
+            Dim first = files().Single()
+            kim.SendMessage("{$$(^_50_'t_)$$}current_state{$$(^_50_'t_)$$}Agent Lee" & vbCrLf & "127.0.0.1" & vbCrLf & "5971")
+            Check(WaitFor(Function() toLee.Any(Function(m) m.StartsWith("customer_info")) AndAlso files().Length = 2, 20), "reconnected to Agent Lee, a second file")
+            Dim second = files().Except({first}).Single(), a = size(first), b = size(second)
+            WaitFor(Function() False, 1.5)
+            Check(size(first) = a AndAlso size(second) > b, "only the new file grows")
+            Disconnect(main)
+            b = size(second)
+            Check(Not WaitFor(Function() size(second) > b, 1.5), "no file grows after the session ends")
+        Finally
+            os.SetValue(Nothing, was)
+            kim.Disconnect()
+            lee.Disconnect()
+        End Try
+        For Each f In files()
+            IO.File.Delete(f)
+        Next
     End Sub
 
     Sub CoWatchMessages()
@@ -314,7 +362,7 @@ Module Tests
     Sub CoWatchGuest()
         Dim toPrimary As New List(Of String), toGuest As New List(Of String)
         Dim primary = Agent(5966, toPrimary), guest = Agent(5967, toGuest)
-        Dim chat = ChatOf(Customer(5966))
+        Dim main = Customer(5966), chat = ChatOf(main)
         Dim add = CoWatchProto.Build("add", "agent", "view", "Agent Lee", "127.0.0.1", "5967", "")
         primary.SendMessage(add)
         Check(WaitFor(Function() toGuest.Contains(CoWatchProto.Build("guest", "view", "Agent Kim")) AndAlso toPrimary.Contains(CoWatchProto.Build("state", "Agent Lee", "joined", "view")), 20), "guest connected, primary told")
@@ -328,6 +376,7 @@ Module Tests
         Check(WaitFor(Function() CBool(GetType(frmChat).GetMethod("LinkUp", Hidden).Invoke(chat, Nothing)) AndAlso Not chat.RServer.IsStarted), "primary gone, the guest keeps the link")
         chat.CoWatch.StopAll()
         guest.Disconnect()
+        Disconnect(main)
     End Sub
 
     ' Nothing listens on the guest's listed port 5969; its viewer on 5968 waits for peers under that
@@ -370,6 +419,7 @@ Module Tests
         DisconnectedByAgent = False
         chat.Close()
         Check(Dialogs.Count > asked AndAlso WaitFor(Function() got.Contains("end:")) AndAlso Not chat.RServer.IsStarted, "closing asks, sends end: and stops RServer")
+        Disconnect(main)
     End Sub
 
 End Module
