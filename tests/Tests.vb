@@ -208,7 +208,7 @@ Module Tests
         Check(badges() = 0 AndAlso WaitFor(Function() got.Contains("end:")), "end: sent, marker closed")
         CallForm(main, "cmdRefresh_Click", Nothing, EventArgs.Empty)
         CallForm(main, "cmdConnect_Click", Nothing, EventArgs.Empty)
-        Check(CType(RServerProperty().GetValue(main), JRemoteServer2).IsRunning AndAlso badges() = 1, "connected again, marker shown again")
+        Check(CType(RServerProperty().GetValue(main), JRemoteServer2).IsRunning AndAlso WaitFor(Function() badges() = 1), "connected again, marker shown again")
         Disconnect(main)
         Check(badges() = 0, "marker closed again")
         viewer.Disconnect()
