@@ -956,6 +956,9 @@ Public Class ChatDock
                 If CStr(hk.GetValue(mKey & "_Float", "0")) = "1" Then
                     Undock(False)
                 ElseIf CStr(hk.GetValue(mKey & "_Collapsed", "0")) = "1" Then
+                    ' Collapse keeps the host width as the width to expand to, so the saved one is
+                    ' put on the host first.
+                    mHost.Width = mExpandedWidth
                     Collapse()    ' 접어 둔 상태로 되돌리기
                 End If
             End Using

@@ -59,10 +59,10 @@ Public Class ChatComposer
 
     Private mInputH As Integer
     ''' <summary>
-    ''' Screen Y where the current grip drag started, or -1 when no drag is in progress; mouse
-    ''' handlers test the sign.
+    ''' Screen Y where the current grip drag started, or Integer.MinValue when no drag is in
+    ''' progress (a screen above the primary one has negative Y).
     ''' </summary>
-    Private mDragY As Integer = -1
+    Private mDragY As Integer = Integer.MinValue
     Private mDragStartH As Integer
 
     Private Shared ReadOnly GetStateMethod As MethodInfo =
@@ -360,7 +360,7 @@ Public Class ChatComposer
 
     Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
         MyBase.OnMouseMove(e)
-        If mDragY >= 0 Then
+        If mDragY <> Integer.MinValue Then
             ' Uses screen coordinates because the panel moves while it resizes; dragging up
             ' increases the height, e.g. a start height of 84 and a 30-pixel upward move gives
             ' 114.
@@ -383,8 +383,8 @@ Public Class ChatComposer
 
     Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
         MyBase.OnMouseUp(e)
-        If mDragY >= 0 Then
-            mDragY = -1
+        If mDragY <> Integer.MinValue Then
+            mDragY = Integer.MinValue
             Capture = False
             ' Height is saved once per drag, when the button is released, not on every move.
             SaveHeight(mInputH)
@@ -394,7 +394,7 @@ Public Class ChatComposer
     Protected Overrides Sub OnMouseLeave(e As EventArgs)
         MyBase.OnMouseLeave(e)
         ' During a drag the split cursor is kept even when the pointer leaves.
-        If mDragY < 0 Then Cursor = Cursors.Default
+        If mDragY = Integer.MinValue Then Cursor = Cursors.Default
     End Sub
 
     ' ─── 입력칸 높이 저장(HKCU\Software\LanvibexCS\ChatInput, DWORD "<key>_Height") ───

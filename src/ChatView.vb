@@ -265,8 +265,11 @@ Public Module ChatView
         End Function)
     End Function
 
-    ' ── 위험한 태그·속성이 없는 완성된 HTML 조각인지 판별 ──
-    Private ReadOnly UnsafeHtmlRegex As New Regex("<\s*/?\s*(script|iframe|frame|object|embed|form|input|meta|link|style|base|applet)\b|\bon\w+\s*=|javascript:|vbscript:|expression\s*\(", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+    ' ── 허용한 태그·속성·링크만 쓴 완성된 HTML 조각인지 판별 ──
+    '   목록 밖의 태그나 속성, http(s)·mailto·# 로 시작하지 않는 href·src 가 있으면 글자로 보인다.
+    Private ReadOnly UnsafeHtmlRegex As New Regex("<(?>\s*/?\s*)(?!(?:a|b|i|u|s|em|strong|small|big|sub|sup|br|hr|p|div|span|font|img|ul|ol|li|table|thead|tbody|tr|td|th|center|blockquote|pre|code|h[1-6])[\s/>])[^\s>]" &
+        "|[\s/""'`](?!(?:href|src|title|alt|class|color|size|face|width|height|align|valign|border|colspan|rowspan|target)\s*=)[a-z][\w:-]*\s*=" &
+        "|\b(?:href|src)\s*=\s*(?![""']?\s*(?:https?://|mailto:|#))|\bon\w+\s*=|javascript:|vbscript:|expression\s*\(", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
     Private Function LooksLikeHtml(str As String) As Boolean
         Dim t As String = str.Replace(vbCrLf, "").Trim()
         If t.Length <= 1 Then Return False
@@ -274,7 +277,7 @@ Public Module ChatView
         Return Not UnsafeHtmlRegex.IsMatch(t)
     End Function
 
-    Private ReadOnly UrlRegex As New Regex("(?<url>(?:https?://|www\.)[^\s<>""']+|(?<![\w@./-])[a-z0-9][a-z0-9-]*(?:\.[a-z0-9-]+)*\.(?:co\.kr|or\.kr|go\.kr|ne\.kr|re\.kr|com|net|org|kr|io)(?:/[^\s<>""']*)?)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+    Private ReadOnly UrlRegex As New Regex("(?<url>(?:https?://|www\.)(?:(?!&(?:quot|lt|gt|#39);)[^\s<>""'])+|(?<![\w@./-])[a-z0-9][a-z0-9-]*(?:\.[a-z0-9-]+)*\.(?:co\.kr|or\.kr|go\.kr|ne\.kr|re\.kr|com|net|org|kr|io)(?:/(?:(?!&(?:quot|lt|gt|#39);)[^\s<>""'])*)?)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
     Private ReadOnly ImageExtRegex As New Regex("\.(png|jpe?g|gif|bmp|webp)(\?[^\s]*)?$", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
     Private Function Linkify(encoded As String) As String
         Return UrlRegex.Replace(encoded, Function(m)

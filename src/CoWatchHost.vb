@@ -490,7 +490,7 @@ Public Class CoWatchHost
     ' The first server connects directly to the agent's address and port; a failure here fails the
     ' whole attempt.
     Try : srv.Initialize(port, 0, g.Mode = "control", True, ip, b.Location, b.Size) : srv.Start()
-    Catch : Return False : End Try
+    Catch : DisposeLater(peerTask) : Return False : End Try
     Dim peer As P2PJoin = Nothing
     Dim watch As Stopwatch = Stopwatch.StartNew()   ' 직접 연결 시도 경과 시간
     ' The loop polls every 30 ms. A running direct connection wins at once. A ready P2P link is

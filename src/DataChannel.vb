@@ -89,7 +89,7 @@ Public Class DataChannel
         Return Nothing
     End Function
 
-    ''' <summary>리슨 소켓에서 사이드 접속을 기다려(BeginAccept) token 핸드셰이크가 맞으면
+    ''' <summary>리슨 소켓에서 사이드 접속을 기다려(Pending → Accept) token 핸드셰이크가 맞으면
     ''' client 통로를 만든다. 리슨 소켓만 공유하므로 프로토콜을 건드리는 게 아니다.
     ''' 백그라운드로 돌고 결과는 invoker로 시그널한다.</summary>
     Public Shared Sub AcceptAsync(ByVal listener As TcpListener, ByVal token As String,
@@ -101,21 +101,15 @@ Public Class DataChannel
             t.Start()
             Try
                 ' 핸드셰이크가 맞지 않은 접속은 버리고, 남은 시간 안에서 곧바로 다시 건다.
-                ' 시간이 다 되면 걸려 있는 BeginAccept를 스레드 풀에서 마무리해 늦게 온 소켓을 닫는다.
+                ' 이미 와 있는 접속만 받으므로, 시간이 다 되면 리슨 소켓에 걸어 둔 받기가 남지 않는다.
                 While result Is Nothing AndAlso t.ElapsedMilliseconds < timeoutMs
-                    Dim ar = listener.BeginAcceptSocket(Nothing, Nothing)
-                    ' Waits only for the time left, at least 1 ms. With timeoutMs 10000 and 3200
-                    ' ms elapsed, the slice is 6800.
-                    Dim slice = CInt(Math.Max(1, timeoutMs - t.ElapsedMilliseconds))
-                    If Not ar.AsyncWaitHandle.WaitOne(slice) Then
-                        ' The pending accept still needs EndAcceptSocket. A pool thread blocks on
-                        ' it and closes any connection that arrives after the timeout.
-                        Threading.ThreadPool.QueueUserWorkItem(Sub() HandOffLateAccept(listener, ar))
-                        Exit While
+                    If Not listener.Pending() Then
+                        Threading.Thread.Sleep(20)
+                        Continue While
                     End If
                     ' An exception here, for example from a stopped listener, ends the loop with
                     ' result Nothing.
-                    Dim s As Socket = listener.EndAcceptSocket(ar)
+                    Dim s As Socket = listener.AcceptSocket()
                     result = TryServerHandshake(s, token, invoker)
                 End While
             Catch
@@ -126,13 +120,6 @@ Public Class DataChannel
         End Sub)
         th.IsBackground = True
         th.Start()
-    End Sub
-
-    Private Shared Sub HandOffLateAccept(ByVal listener As TcpListener, ByVal ar As IAsyncResult)
-        Try
-            listener.EndAcceptSocket(ar).Close()
-        Catch
-        End Try
     End Sub
 
     Private Shared Function TryServerHandshake(ByVal s As Socket, ByVal token As String,

@@ -94,11 +94,12 @@ Public NotInheritable Class ErrorLogPack
         Try
             ' Inserted at index 0; after the listing is inserted ahead of it, the order is
             ' listing, PC information, then the logs in the order found. If collecting it
-            ' throws, no PC entry is added.
+            ' throws, the entry says so, as a failed event log read does.
             items.Insert(0, New KeyValuePair(Of String, String)("PC정보.txt",
                 Mask(PcInfo.Collect() & vbCrLf & ".NET: " & Environment.Version.ToString() & vbCrLf &
                      "TEMP 남은 공간: " & FreeSpaceText(Path.GetTempPath()))))
         Catch ex As Exception
+            items.Insert(0, New KeyValuePair(Of String, String)("PC정보.txt", "읽지 못함: " & ex.GetType().Name))
         End Try
 
         ' 실제 로그가 없으면(PC 정보만) 정리할 것이 없다고 본다

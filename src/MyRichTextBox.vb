@@ -237,12 +237,11 @@ Partial Public Class MyRichTextBox
         Dim sb As StringBuilder = New StringBuilder()
 
         sb.Append("{\fonttbl{\f0")
-        sb.Append("\")
 
         Dim fontFamilyMapping As HybridDictionary = New HybridDictionary()
         fontFamilyMapping.Add(FontFamily.GenericMonospace.Name, FONT_Modern)
-        fontFamilyMapping.Add(FontFamily.GenericSansSerif, FONT_Swiss)
-        fontFamilyMapping.Add(FontFamily.GenericSerif, FONT_Roman)
+        fontFamilyMapping.Add(FontFamily.GenericSansSerif.Name, FONT_Swiss)
+        fontFamilyMapping.Add(FontFamily.GenericSerif.Name, FONT_Roman)
         fontFamilyMapping.Add("UNKNOWN", FONT_Unknown)
 
         sb.Append(If(fontFamilyMapping.Contains(fnt.FontFamily.Name), fontFamilyMapping(fnt.FontFamily.Name), fontFamilyMapping("UNKNOWN")))
@@ -445,7 +444,7 @@ Partial Public Class MyRichTextBox
                 If Not FoundPosition = -1 Then
                     SelectionStart = FoundPosition
                     SelectionLength = fs.Length
-                    SelectionColor = ApplyColor.Value
+                    If ApplyColor.HasValue Then SelectionColor = ApplyColor.Value
                     SelectionFont = ApplyFont
                     ' Each match is selected only long enough to style it. When the method
                     ' returns, the caret sits at the start of the last match.

@@ -44,7 +44,8 @@ Friend NotInheritable Class P2PStream
         Try
             If Sock Is Nothing Then
                 Dim ip As IPAddress = Nothing
-                If Not IPAddress.TryParse(If(connectHost, ""), ip) Then ip = IPAddress.Loopback
+                If Not IPAddress.TryParse(If(connectHost, ""), ip) Then ip = If(String.IsNullOrEmpty(connectHost), IPAddress.Loopback,
+                    Array.Find(Dns.GetHostAddresses(connectHost), Function(a) a.AddressFamily = AddressFamily.InterNetwork))
                 Dim s As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp) With {
                     .NoDelay = True, .ReceiveBufferSize = 65536}
                 s.Connect(New IPEndPoint(ip, connectPort))
@@ -99,10 +100,10 @@ Friend NotInheritable Class P2PStream
     End Sub
 
     ''' <summary>상대쪽 FIN 수신: 큐를 닫아 writer가 남은 데이터를 다 쓴 뒤 끝내게 한다.
-    ''' 아직 소켓이 없으면 바로 닫는다.</summary>
+    ''' 아직 소켓이 없고 보낼 데이터도 없으면 바로 닫는다.</summary>
     Public Sub CloseFromPeer()
         Try : WriteQ.CompleteAdding() : Catch ex As Exception : End Try
-        If Sock Is Nothing Then CloseLocal(False)
+        If Sock Is Nothing AndAlso WriteQ.Count = 0 Then CloseLocal(False)
     End Sub
 
     ''' <summary>양쪽(로컬 소켓/큐/스레드)을 닫는다. notifyPeer면 FIN을 상대에 보낸다.</summary>

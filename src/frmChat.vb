@@ -498,6 +498,9 @@ Partial Public Class frmChat
             If hasFirst OrElse hasGuests Then
                 ' 긴 메시지는 600자 단위로 나누어 차례대로 보낸다.
                 Dim Pieces As List(Of String) = ChatView.SplitForSend(Me.txtMsg.Text, 600)
+                ' The text is cleared before sending, so an Enter handled during DoEvents finds
+                ' nothing to send again; when no channel is up, it beeps and keeps the text.
+                Me.txtMsg.Text = ""
                 For Each piece As String In Pieces
                     If hasFirst Then Me.RServer.SendMessage(piece)
                     ' Each piece is broadcast whenever CoWatch exists, even when only RServer is
@@ -510,9 +513,6 @@ Partial Public Class frmChat
                         System.Threading.Thread.Sleep(100)
                     End If
                 Next
-                ' The text is cleared only after sending; when no channel is up, it beeps and
-                ' keeps the text.
-                Me.txtMsg.Text = ""
             Else
                 Beep()
             End If

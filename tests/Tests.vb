@@ -42,14 +42,14 @@ Module Tests
             Run("cmdConnect's connect: to the agent, and nothing listening", AddressOf ConnectToAgent)
             Run("agent's disconnect command ends the session", AddressOf AgentDisconnectCommand)
             Run("framing: wrong magic, short frame", AddressOf FramingErrors)
-            Run("files, error logs and a picture on the data channel; reject, cancel at session end", AddressOf FilesBothWays)
+            Run("files, error logs and a picture on the data channel; reject, cancel at session end; a timed-out side accept", AddressOf FilesBothWays)
             Run("received file: wrong hash fails, bad offer rejected", AddressOf ReceiveChecks)
             Run("screen recording: grows while recording, closed on stop", AddressOf Recording)
             Run("hand-over to another agent: the earlier recording stops, the new one grows", AddressOf HandOverRecording)
             Run("co-watch messages: round trip, bad add, plain chat", AddressOf CoWatchMessages)
             Run("co-watch guest: added, chat relayed, removed; kept when the primary leaves", AddressOf CoWatchGuest)
             Run("P2P pairing through the rendezvous stand-in: a co-watch guest over the peer link", AddressOf P2PPairing)
-            Run("chat: first message, typed line, empty input, closing while connected", AddressOf ChatWithAgent)
+            Run("chat: first message, typed line, empty input, unsafe markup, font only, closing while connected", AddressOf ChatWithAgent)
         Finally
             web.Kill()
             rendezvous.Kill()
@@ -289,6 +289,15 @@ Module Tests
         IO.File.WriteAllText(pending, "x")
         Check(chat.FileTx.SendFile(pending) AndAlso WaitFor(Function() cancelled), "pending send cancelled when the session ends")
         Disconnect(main)
+        ' A side accept that timed out leaves later connections to the listener's owner.
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0), settled As Boolean
+        l.Start()
+        DataChannel.AcceptAsync(l, "t", 200, agentForm, Sub(ch) settled = ch Is Nothing)
+        Check(WaitFor(Function() settled), "side accept timed out")
+        Using c As New Sockets.TcpClient("127.0.0.1", CType(l.LocalEndpoint, IPEndPoint).Port)
+            Check(l.BeginAcceptSocket(Nothing, Nothing).AsyncWaitHandle.WaitOne(2000), "a later connection reaches the listener's owner")
+        End Using
+        l.Stop()
     End Sub
 
     Sub ReceiveChecks()
@@ -415,6 +424,13 @@ Module Tests
             GetType(frmChat).GetMethod("cmdSendMsg_Click", Hidden).Invoke(chat, {Nothing, EventArgs.Empty})
         Next
         Check(WaitFor(Function() got.Contains("a typed line")) AndAlso Not got.Contains("  ") AndAlso input.Text = "", "typed line sent, empty input not")
+        Check(ChatView.MessageToHtml("<a href=""jav&#x61;script:x()"">x</a>").StartsWith("&lt;a") AndAlso ChatView.MessageToHtml("<b>굵게</b>") = "<b>굵게</b>", "markup outside the allowed set shown as text")
+        Dim box = CType(input, MyRichTextBox)
+        box.Text = "font only"
+        box.ApplyColorFont("font", Nothing, New Font(box.Font.FontFamily, 15))
+        box.Select(0, 4)
+        Check(box.SelectionFont.Size = 15, "font set with no colour")
+        box.Text = ""
         Dim asked = Dialogs.Count
         DisconnectedByAgent = False
         chat.Close()

@@ -73,7 +73,9 @@ Public NotInheritable Class DrawMenu
 
     Private Sub Button_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim menu As New ContextMenuStrip()
-        menu.Font = New Font("맑은 고딕", 9.5!)
+        ' The strip does not dispose the fonts given to it, so they go with it when it closes.
+        Dim menuFont As New Font("맑은 고딕", 9.5!), boldFont As New Font("맑은 고딕", 9.5!, FontStyle.Bold)
+        menu.Font = menuFont
 
         ' When drawing is unavailable, the menu holds only one disabled line, whose text depends
         ' on whether a remote connection exists.
@@ -84,7 +86,7 @@ Public NotInheritable Class DrawMenu
             menu.Items.Add(New ToolStripMenuItem(why) With {.Enabled = False})
         Else
             Dim draw As New ToolStripMenuItem(If(mViewer.DrawMode, "그리기 끝내기 (다시 마우스로 조작)", "그리기 시작 (마우스로 그림)")) With {
-                .Font = New Font("맑은 고딕", 9.5!, FontStyle.Bold)}
+                .Font = boldFont}
             AddHandler draw.Click, Sub()
                                        mViewer.DrawMode = Not mViewer.DrawMode
                                    End Sub
@@ -147,7 +149,11 @@ Public NotInheritable Class DrawMenu
         ' Disposal is posted to the button's message queue, so the strip is not disposed while it
         ' is still raising its own Closed event.
         AddHandler menu.Closed, Sub(s As Object, ee As ToolStripDropDownClosedEventArgs)
-                                    mButton.BeginInvoke(New Action(Sub() menu.Dispose()))
+                                    mButton.BeginInvoke(New Action(Sub()
+                                                                       menu.Dispose()
+                                                                       menuFont.Dispose()
+                                                                       boldFont.Dispose()
+                                                                   End Sub))
                                 End Sub
         menu.Show(mButton, New Point(0, mButton.Height))
     End Sub

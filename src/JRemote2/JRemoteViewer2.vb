@@ -817,7 +817,7 @@ Partial Public Class JRemoteViewer2
             ' A negative length, or one running past the payload, stops processing, and the tiles
             ' applied so far are kept. Example: the first header at 6 with len 100 puts the data
             ' at 19..118 and the next header at 119.
-            If len < 0 OrElse pos + len > p.Length Then Exit For
+            If len < 0 OrElse len > p.Length - pos Then Exit For
             Dim r As New Rectangle(x, y, w, h)
             Try
                 If fmt = 3 Then
@@ -1108,11 +1108,13 @@ Partial Public Class JRemoteViewer2
         ' Retries the loopback connection every 100 ms for up to 3 s while the legacy viewer
         ' starts listening.
         While inner Is Nothing AndAlso sw.ElapsedMilliseconds < 3000
+            Dim c As Socket = Nothing
             Try
-                Dim c As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp) With {.NoDelay = True}
+                c = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp) With {.NoDelay = True}
                 c.Connect(New IPEndPoint(IPAddress.Loopback, mLegacyPort))
                 inner = c
             Catch ex As Exception
+                If c IsNot Nothing Then c.Close()
                 Thread.Sleep(100)
             End Try
         End While

@@ -87,6 +87,7 @@ Friend Class SharePopupPanel
         mActive = active
         mRows(2).Enabled = sharing
         mHover = -1
+        Cursor = Cursors.Default
         Invalidate()
     End Sub
 
@@ -138,6 +139,7 @@ Friend Class SharePopupPanel
         MyBase.OnMouseLeave(e)
         If mHover <> -1 Then
             mHover = -1
+            Cursor = Cursors.Default
             Invalidate()
         End If
     End Sub

@@ -621,7 +621,8 @@ Friend Class ShareOverlay
         ' 각 줄을 오른쪽 정렬로, 흰 외곽선을 두른 빨간 글자로 그린다
         Dim y As Single = 6.0!
         Dim lines = {Tuple.Create(Line1, mBig), Tuple.Create(Line2, mBig), Tuple.Create(Line3, mSmall)}
-        Using outline As New Pen(Color.White, 4.0!), fill As New SolidBrush(Color.FromArgb(220, 20, 20))
+        Using outline As New Pen(Color.White, 4.0!), fill As New SolidBrush(Color.FromArgb(220, 20, 20)),
+              far As New StringFormat With {.Alignment = StringAlignment.Far}
             outline.LineJoin = LineJoin.Round
             For Each ln In lines
                 Dim sz = TextRenderer.MeasureText(ln.Item1, ln.Item2)
@@ -632,8 +633,7 @@ Friend Class ShareOverlay
                     ' With Far alignment and width Width - 12, each line ends 12 px inside the
                     ' right edge.
                     path.AddString(ln.Item1, ln.Item2.FontFamily, CInt(ln.Item2.Style), em,
-                        New RectangleF(0, y, Width - 12, sz.Height),
-                        New StringFormat With {.Alignment = StringAlignment.Far})
+                        New RectangleF(0, y, Width - 12, sz.Height), far)
                     ' Drawing the 4 px outline first and filling over it leaves about 2 px of
                     ' white showing outside the red glyphs.
                     g.DrawPath(outline, path)

@@ -41,6 +41,7 @@ Friend Class ShareMenuItem : Inherits ToolStripMenuItem
         ' The font is rebuilt when the item's font family differs from the cached one; a size
         ' change within the same family keeps the cached title font.
         If mTitleFont Is Nothing OrElse Not mTitleFont.FontFamily.Equals(Font.FontFamily) Then
+            If mTitleFont IsNot Nothing Then mTitleFont.Dispose()
             mTitleFont = New Font(Font.FontFamily, Font.SizeInPoints + 1.5F, FontStyle.Bold)
         End If
         Return mTitleFont
