@@ -240,8 +240,9 @@ Partial Public Class MyRichTextBox
 
         Dim fontFamilyMapping As HybridDictionary = New HybridDictionary()
         fontFamilyMapping.Add(FontFamily.GenericMonospace.Name, FONT_Modern)
-        fontFamilyMapping.Add(FontFamily.GenericSansSerif.Name, FONT_Swiss)
-        fontFamilyMapping.Add(FontFamily.GenericSerif.Name, FONT_Roman)
+        ' Set by name rather than added, as two generic families can resolve to the same font.
+        fontFamilyMapping(FontFamily.GenericSansSerif.Name) = FONT_Swiss
+        fontFamilyMapping(FontFamily.GenericSerif.Name) = FONT_Roman
         fontFamilyMapping.Add("UNKNOWN", FONT_Unknown)
 
         sb.Append(If(fontFamilyMapping.Contains(fnt.FontFamily.Name), fontFamilyMapping(fnt.FontFamily.Name), fontFamilyMapping("UNKNOWN")))
