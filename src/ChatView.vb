@@ -277,7 +277,9 @@ Public Module ChatView
         Return Not UnsafeHtmlRegex.IsMatch(t)
     End Function
 
-    Private ReadOnly UrlRegex As New Regex("(?<url>(?:https?://|www\.)(?:(?!&(?:quot|lt|gt|#39);)[^\s<>""'])+|(?<![\w@./-])[a-z0-9][a-z0-9-]*(?:\.[a-z0-9-]+)*\.(?:co\.kr|or\.kr|go\.kr|ne\.kr|re\.kr|com|net|org|kr|io)(?:/(?:(?!&(?:quot|lt|gt|#39);)[^\s<>""'])*)?)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+    ' 주소 한 글자: 공백·꺾쇠·따옴표가 아니고, 인코딩된 따옴표·꺾쇠(&quot; &lt; &gt; &#39;)의 시작도 아니다.
+    Private Const UrlChar As String = "(?:(?!&(?:quot|lt|gt|#39);)[^\s<>""'])"
+    Private ReadOnly UrlRegex As New Regex("(?<url>(?:https?://|www\.)" & UrlChar & "+|(?<![\w@./-])[a-z0-9][a-z0-9-]*(?:\.[a-z0-9-]+)*\.(?:co\.kr|or\.kr|go\.kr|ne\.kr|re\.kr|com|net|org|kr|io)(?:/" & UrlChar & "*)?)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
     Private ReadOnly ImageExtRegex As New Regex("\.(png|jpe?g|gif|bmp|webp)(\?[^\s]*)?$", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
     Private Function Linkify(encoded As String) As String
         Return UrlRegex.Replace(encoded, Function(m)
