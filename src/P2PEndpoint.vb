@@ -268,7 +268,7 @@ Public NotInheritable Class P2PEndpoint
                 Dim k = buf(0)
                 ' The length check guarantees a marker byte, a kind byte and a full 8-byte tag
                 ' before HandlePeerPacket reads them.
-                If k = 231 AndAlso bsz >= 10 Then
+                If k = P2PWire.Magic AndAlso bsz >= P2PWire.HeadLen Then
                     HandlePeerPacket(buf, bsz, fromP)
                 ElseIf k = AscW("{"c) AndAlso Server IsNot Nothing AndAlso fromP.Equals(Server) Then
                     ' 실제 서버로부터 온 경우만 처리 (sender 위조 방지)
@@ -313,12 +313,12 @@ Public NotInheritable Class P2PEndpoint
 
         ' Punch kinds return here even when no punch or session matches, so they never reach a
         ' session's OnPacket.
-        If k = CByte(P2PWire.TPunch) OrElse k = CByte(P2PWire.TPunchAck) Then
+        If k = P2PWire.TPunch OrElse k = P2PWire.TPunchAck Then
             If Punches.TryGetValue(tag, pu) Then
                 pu.Got(from)
                 ' Probe 는 Ack 로 회신. Ack 는 별도 회신 불필요.
-                If k = CByte(P2PWire.TPunch) Then SendRaw(P2PWire.Make(P2PWire.TPunchAck, tag, 0), from)
-            ElseIf Sessions.TryGetValue(tag, s) AndAlso k = CByte(P2PWire.TPunch) Then
+                If k = P2PWire.TPunch Then SendRaw(P2PWire.Make(P2PWire.TPunchAck, tag, 0), from)
+            ElseIf Sessions.TryGetValue(tag, s) AndAlso k = P2PWire.TPunch Then
                 ' Punch 가 이미 끝난 후 늦게 도착한 Probe — session 단계에서 Ack
                 SendRaw(P2PWire.Make(P2PWire.TPunchAck, tag, 0), from)
             End If

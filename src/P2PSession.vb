@@ -116,7 +116,7 @@ Public NotInheritable Class P2PSession
         PumpThread = New Thread(AddressOf PumpLoop) With {.IsBackground = True, .Name = "P2P-Pump"}
         PumpThread.Start()
         P2PLog.Write("세션 시작 " & If(IsJoiner, "요청", "대기") & " 상대=" & mPeer.ToString() & " 경로=" & PathName &
-              If(IsJoiner, " 로컬포트=" & CStr(mLocalPort), " 대상=" & TargetHost & ":" & CStr(TargetPort)))
+              If(IsJoiner, " 로컬포트=" & mLocalPort, " 대상=" & TargetHost & ":" & TargetPort))
     End Sub
 
     ''' <summary>joiner에서 로컬 앱이 연결할 때마다 새 스트림을 연다(OPEN 프레임 전송).</summary>
@@ -191,7 +191,7 @@ Public NotInheritable Class P2PSession
             End If
 
             Select Case kind
-                Case 3 ' DATA
+                Case P2PWire.TData
                     If len < 17 Then Return
                     Dim seq = BitConverter.ToUInt32(buf, 10)
                     Dim plen = len - 10 - 4
@@ -225,25 +225,25 @@ Public NotInheritable Class P2PSession
                         ack = BuildAck() : PendingAcks = 0 : LastAckSent = now
                     End If
 
-                Case 4 ' ACK
+                Case P2PWire.TAck
                     If len < 22 Then Return
                     Dim baseSeq = BitConverter.ToUInt32(buf, 10)
                     Dim bits = BitConverter.ToUInt64(buf, 14)
                     fastRetx = ProcessAck(baseSeq, bits, now)
 
-                Case 5 ' PING
+                Case P2PWire.TPing
                     If len >= 18 Then
-                        pong = P2PWire.Make(6, Tag, 8)
+                        pong = P2PWire.Make(P2PWire.TPong, Tag, 8)
                         Buffer.BlockCopy(buf, 10, pong, 10, 8)
                     End If
 
-                Case 6 ' PONG
+                Case P2PWire.TPong
                     If len >= 18 Then
                         Dim pingMs = BitConverter.ToInt64(buf, 10)
                         If pingMs <= now Then RttSample(now - pingMs)
                     End If
 
-                Case 7 ' BYE
+                Case P2PWire.TClose ' BYE
                     closeWhy = "상대가 연결을 닫음"
             End Select
         End SyncLock
@@ -383,7 +383,7 @@ Public NotInheritable Class P2PSession
                 If off < 64UI Then bits = bits Or (1UL << CInt(off))
             End If
         Next
-        Dim a = P2PWire.Make(4, Tag, 12)
+        Dim a = P2PWire.Make(P2PWire.TAck, Tag, 12)
         Buffer.BlockCopy(BitConverter.GetBytes(Expected), 0, a, 10, 4)
         Buffer.BlockCopy(BitConverter.GetBytes(bits), 0, a, 14, 8)
         Return a
@@ -441,7 +441,7 @@ Public NotInheritable Class P2PSession
                 Do While SendQ.Count > 0 AndAlso Unacked.Count < CInt(Cwnd) AndAlso out.Count < 512
                     Dim d = SendQ.Dequeue()
                     Interlocked.Add(SendQBytes, -d.Length)
-                    Dim frame = P2PWire.Make(3, Tag, 4 + d.Length)
+                    Dim frame = P2PWire.Make(P2PWire.TData, Tag, 4 + d.Length)
                     Buffer.BlockCopy(BitConverter.GetBytes(NextSeq), 0, frame, 10, 4)
                     Buffer.BlockCopy(d, 0, frame, 14, d.Length)
                     Unacked(NextSeq) = New OutPkt With {.Data = frame, .Sent = now, .FirstSent = now}
@@ -455,7 +455,7 @@ Public NotInheritable Class P2PSession
                 End If
                 ' ④ PING(≈2초마다)
                 If now - LastPing >= 2000 Then
-                    Dim pg = P2PWire.Make(5, Tag, 8)
+                    Dim pg = P2PWire.Make(P2PWire.TPing, Tag, 8)
                     Buffer.BlockCopy(BitConverter.GetBytes(now), 0, pg, 10, 8)
                     out.Add(pg) : LastPing = now
                 End If
@@ -465,7 +465,7 @@ Public NotInheritable Class P2PSession
                 ' ⑥ 상태 진단 로그(30초에 한 번)
                 If now - LastStatLog >= 30000 Then
                     LastStatLog = now
-                    infoMsg = "상태 창=" & CStr(CInt(Cwnd)) & " 미확인=" & Unacked.Count &
+                    infoMsg = "상태 창=" & CInt(Cwnd) & " 미확인=" & Unacked.Count &
                               " 대기열=" & (Interlocked.Read(SendQBytes) \ 1024) & "KB 왕복=" & CInt(Srtt) &
                               "ms 최소=" & CInt(MinRtt) & "ms 재전송회=" & RetransCount &
                               " 보낸번호=" & NextSeq & " 받은번호=" & Expected
@@ -494,7 +494,7 @@ Public NotInheritable Class P2PSession
     Private Sub Close(reason As String, notifyPeer As Boolean)
         If Interlocked.Exchange(mClosed, 1) <> 0 Then Return
         If notifyPeer Then
-            Dim bye = P2PWire.Make(7, Tag, 0)
+            Dim bye = P2PWire.Make(P2PWire.TClose, Tag, 0)
             Ep.SendRaw(bye, mPeer)
             Ep.SendRaw(bye, mPeer) ' 손실을 고려해 한 번 더
         End If
