@@ -30,7 +30,7 @@ Public Class frmRServer
         AddHandler cmdDisconnect.Click, AddressOf cmdDisconnect_Click
     End Sub
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmRServer_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         RServer.BackColor = Label3.BackColor
         ControlEnabled(False)
         lblBiznumber.BackColor = lblTitle.BackColor
@@ -138,8 +138,7 @@ Public Class frmRServer
     Private Sub cmdConnect_Click(sender As Object, e As EventArgs) Handles cmdConnect.Click
 
         If IsNothing(lvAgent.FocusedItem) OrElse lvAgent.FocusedItem.SubItems(1).Text <> "在線" Then
-            Dim CM As MsgBoxResult
-            CM = MsgBox(String.Format("請你 先 選線上技術支援人員 ...... 再 </> <{0}> 按 [連線] 按鈕,開始連線", "目前連線狀態為: o 停用"), vbCritical)
+            MsgBox(String.Format("請你 先 選線上技術支援人員 ...... 再 </> <{0}> 按 [連線] 按鈕,開始連線", "目前連線狀態為: o 停用"), vbCritical)
             lvAgent.Select()
             Exit Sub
         End If
@@ -182,8 +181,7 @@ Public Class frmRServer
             Loop
             If TimedOut Then
                 RServer.Stop()
-                Dim J2 As MsgBoxResult
-                J2 = MsgBox(String.Format("請 稍 候 片 刻 後 再 嘗試 ...... 其它問題,請 </> <{0}> 按 [連線] 按鈕, 連線不成功! 請聯絡 {1}", "9 遠端連接不成功", MSGChatDBAdministra), vbExclamation)
+                MsgBox(String.Format("請 稍 候 片 刻 後 再 嘗試 ...... 其它問題,請 </> <{0}> 按 [連線] 按鈕, 連線不成功! 請聯絡 {1}", "9 遠端連接不成功", MSGChatDBAdministra), vbExclamation)
             Else
                 StartRemoteSupport(FullRect)
             End If
@@ -463,8 +461,8 @@ Public Class frmRServer
                     Threading.Thread.Sleep(500)
                     If RServer.IsStarted = False Then Exit For
                 Next
-                Dim chatHisArr As String() = aMessage.Substring(aMessage.LastIndexOf("^_50_'t_") + 12).Split({vbCrLf}, 5, StringSplitOptions.RemoveEmptyEntries)
-                Timer2.Tag = chatHisArr
+                Dim newAgentArr As String() = aMessage.Substring(aMessage.LastIndexOf("^_50_'t_") + 12).Split({vbCrLf}, 5, StringSplitOptions.RemoveEmptyEntries)
+                Timer2.Tag = newAgentArr
                 Timer2.Enabled = True
                 Exit Sub
 
@@ -474,13 +472,13 @@ Public Class frmRServer
                 Try
                     Select Case crCommandStr
                         Case Is = ""
-                            Dim PR As Process = Process.Start("cmd.exe")
+                            Process.Start("cmd.exe")
                         Case Is = "filemgr"
                             Process.Start("explorer.exe")
                         Case Is = "screendetail"
                             Process.Start("desk.cpl")
                         Case Is = "optimizer"
-                            Dim PR As Process = Process.Start("msconfig.exe")
+                            Process.Start("msconfig.exe")
                         Case Is = "monitoroff"
                             If Screen.AllScreens.Count > 1 Then
                                 DisconnectForChangeAgent = False
@@ -603,14 +601,14 @@ Public Class frmRServer
             Timer2.Tag = Nothing
             Timer2.Enabled = False
         Else
-            Dim ChatHisArr = CType(Timer2.Tag, String())
-            If IsNothing(ChatHisArr) = False Then
-                AgentName = ChatHisArr(0)
-                Dim contectIP As String = ChatHisArr(1)
-                Dim conectport As Integer = ChatHisArr(2)
+            Dim newAgentArr = CType(Timer2.Tag, String())
+            If IsNothing(newAgentArr) = False Then
+                AgentName = newAgentArr(0)
+                Dim connectIP As String = newAgentArr(1)
+                Dim connectPort As Integer = newAgentArr(2)
                 Timer2.Tag = Nothing
                 Timer2.Enabled = False
-                ConnectToRemoteComputer(AgentName, contectIP, conectport)
+                ConnectToRemoteComputer(AgentName, connectIP, connectPort)
             End If
         End If
     End Sub
