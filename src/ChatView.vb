@@ -1094,7 +1094,7 @@ Public Module ChatView
             End If
             Dim dot As Integer = Math.Min(8, Math.Min(r.Width, r.Height))
             Using bb As New SolidBrush(ChatComposer.Accent)
-                g.FillEllipse(bb, r.X + (r.Width - dot) / 2.0F, r.Y + (r.Height - dot) / 2.0F, CSng(dot), CSng(dot))
+                g.FillEllipse(bb, r.X + (r.Width - dot) / 2.0F, r.Y + (r.Height - dot) / 2.0F, dot, dot)
             End Using
         End Sub
 

@@ -980,7 +980,7 @@ Public Class FileTransfer
                         mOut.LastProgress = Now
                         ' Progress is capped at the file size: two acks on a 100,000-byte file
                         ' give 131,072, shown as 100,000.
-                        mOut.Ui.SetProgress(Math.Min(mOut.Size, mOut.AckedCount * CLng(ChunkSize)))
+                        mOut.Ui.SetProgress(Math.Min(mOut.Size, mOut.AckedCount * ChunkSize))
                         PumpOutgoing()
                     End If
                 Case "end"

@@ -116,7 +116,7 @@ Public Class ImagePastePreview
             .TextAlign = ContentAlignment.MiddleLeft, .BackColor = HeadBack,
             .ForeColor = If(mDark, Color.FromArgb(191, 219, 254), Color.FromArgb(30, 58, 138)),
             .Font = ChatView.PillFont(9.5F, True),
-            .Text = "붙여넣은 그림 미리보기   " & CStr(img.Width) & " × " & CStr(img.Height)}
+            .Text = "붙여넣은 그림 미리보기   " & img.Width & " × " & img.Height}
         Dim closeBtn As New Label() With {
             .AutoSize = False, .Size = New Size(24, 24), .Location = New Point(w - Pad - 22, 4),
             .Text = "✕", .TextAlign = ContentAlignment.MiddleCenter, .BackColor = HeadBack,

@@ -48,7 +48,7 @@ Public Class LinkBorder
     ''' All bits set is the value DWM takes to restore the system's own border color, so Apply
     ''' uses it when the link ends.
     ''' </summary>
-    Private Const COLOR_DEFAULT As Integer = CInt(&HFFFFFFFF)
+    Private Const COLOR_DEFAULT As Integer = &HFFFFFFFF
     Private Const COLOR_RED As Integer = &H2020E0 ' COLORREF(0x00bbggrr) = RGB(224,32,32)
     ' 색은 기존과 동일(DWM 테두리 색과 링 색이 같은 색).
     Private Shared ReadOnly RedColor As Color = Color.FromArgb(224, 32, 32)
@@ -208,7 +208,7 @@ Public Class LinkBorder
                 mRing = New RingForm()
                 ' 소유자로 붙여 작업표시줄 정리 시 함께 정리되게 하고 화면에 올린다.
                 ' IWin32Window 캐스트는 있어야 Show(owner)가 모호하지 않게 해결된다.
-                mRing.Show(CType(mForm, IWin32Window))
+                mRing.Show(mForm)
             End If
             ' 링 영역을 크기와 두께에 맞춘다.
             mRing.SetRing(rw, rh, t)

@@ -436,8 +436,6 @@ Partial Public Class MyRichTextBox
         For Each fs As String In strs
             Dim FoundPosition As Integer = 0
             Dim StartPosition As Integer = 0
-            StartPosition = 0
-            FoundPosition = 0
             Do
                 ' Find without MatchCase matches case-insensitively. NoHighlight stops it from
                 ' selecting the match itself.
@@ -452,7 +450,7 @@ Partial Public Class MyRichTextBox
                     SelectionLength = 0
                     ' Searching resumes after the match, so overlapping hits are skipped. In
                     ' "aaaa", the term "aa" matches at 0 and 2 only.
-                    StartPosition = CInt(FoundPosition + fs.Length)
+                    StartPosition = FoundPosition + fs.Length
                 Else
                     Exit Do
                 End If

@@ -82,16 +82,16 @@ Public NotInheritable Class PcInfo
         Dim items As New List(Of String)
         If mons IsNot Nothing AndAlso mons.Count > 0 Then
             For Each m In mons
-                Dim x = CStr(m.Bounds.Width) & "×" & CStr(m.Bounds.Height)
+                Dim x = m.Bounds.Width & "×" & m.Bounds.Height
                 ' 96 DPI is 100%, so a DPI of 144 gives 144 × 100 / 96 = 150%.
-                If m.Dpi > 0 Then x &= " " & CStr(CInt(m.Dpi * 100 / 96)) & "%"
+                If m.Dpi > 0 Then x &= " " & CInt(m.Dpi * 100 / 96) & "%"
                 ' 한 대면 번호·주 표기를 덜어낸다(크기·배율만). 여러 대면 1번(주) 2번 식으로 구분.
-                If mons.Count > 1 Then x = CStr(m.Number) & "번" & If(m.Primary, "(주) ", " ") & x
+                If mons.Count > 1 Then x = m.Number & "번" & If(m.Primary, "(주) ", " ") & x
                 items.Add(x)
             Next
         Else
             For Each s In Screen.AllScreens
-                items.Add(CStr(s.Bounds.Width) & "×" & CStr(s.Bounds.Height))
+                items.Add(s.Bounds.Width & "×" & s.Bounds.Height)
             Next
         End If
         Return String.Join(", ", items)

@@ -246,7 +246,7 @@ Public Class SupportBadge
                     ' subtitle fills the rest; without one, the title is centred on the whole
                     ' card.
                     Dim titleH As Single = If(mSub = "", r.Height, 42 * mScale)
-                    Dim phase As Double = CDbl(mClock.ElapsedMilliseconds Mod 1600) / 1600.0
+                    Dim phase As Double = (mClock.ElapsedMilliseconds Mod 1600) / 1600.0
                     ' Cosine over a 1600 ms period: at 0 ms pulse is 1 (halo radius 11, alpha 110
                     ' at scale 1), and at 800 ms it is 0 (radius 6, alpha 40).
                     Dim pulse As Double = 0.5 + 0.5 * Math.Cos(phase * 2 * Math.PI)

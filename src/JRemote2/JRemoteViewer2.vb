@@ -884,8 +884,8 @@ Partial Public Class JRemoteViewer2
             Else
                 Dim bw As Int32 = mBack.Width
                 Dim bh As Int32 = mBack.Height
-                Dim sx As Double = CDbl(bw) / cs.Width
-                Dim sy As Double = CDbl(bh) / cs.Height
+                Dim sx As Double = bw / cs.Width
+                Dim sy As Double = bh / cs.Height
                 Dim clip As Rectangle = e.ClipRectangle
                 If IsNearActual(cs, New Size(bw, bh)) Then
                     ' 1:1 — pure nearest-neighbour copy, lossless

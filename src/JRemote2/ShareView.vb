@@ -153,7 +153,7 @@ Friend Class ShareView
             Return New Rectangle(0 + (avail.Width - rs.Width) \ 2, 0 + (avail.Height - rs.Height) \ 2, rs.Width, rs.Height)
         Else
             ' shrink, keeping aspect ratio
-            Dim s = Math.Min(CDbl(avail.Width) / rs.Width, CDbl(avail.Height) / rs.Height)
+            Dim s = Math.Min(avail.Width / rs.Width, avail.Height / rs.Height)
             ' Max(1, ...) keeps a very thin image at least one pixel wide or high.
             Dim w = Math.Max(1, CInt(rs.Width * s))
             Dim h = Math.Max(1, CInt(rs.Height * s))
@@ -171,7 +171,7 @@ Friend Class ShareView
         Dim rs As Size = RemoteSize()
         Dim d As Rectangle = CalcDest(rs)
         If d.IsEmpty Then Return ClientRectangle
-        Dim sx = CDbl(d.Width) / rs.Width, sy = CDbl(d.Height) / rs.Height
+        Dim sx = d.Width / rs.Width, sy = d.Height / rs.Height
         Return Rectangle.FromLTRB(d.X + CInt(Math.Floor(r.Left * sx)) - 2,
                                   d.Y + CInt(Math.Floor(r.Top * sy)) - 2,
                                   d.X + CInt(Math.Ceiling(r.Right * sx)) + 2,
@@ -186,8 +186,8 @@ Friend Class ShareView
     Private Function ToRemote(pt As Point) As Point
         Dim rs = RemoteSize(), d = CalcDest(rs)
         If d.IsEmpty Then Return Point.Empty
-        Dim x = CInt(Math.Floor(CDbl((pt.X - d.X) * rs.Width) / d.Width))
-        Dim y = CInt(Math.Floor(CDbl((pt.Y - d.Y) * rs.Height) / d.Height))
+        Dim x = CInt(Math.Floor((pt.X - d.X) * rs.Width / d.Width))
+        Dim y = CInt(Math.Floor((pt.Y - d.Y) * rs.Height / d.Height))
         Return New Point(Math.Max(0, Math.Min(rs.Width - 1, x)), Math.Max(0, Math.Min(rs.Height - 1, y)))
     End Function
 
@@ -229,7 +229,7 @@ Friend Class ShareView
                     ' The source area under ir is widened by 1 px on each side so the filter has
                     ' neighbours, then clamped to the bitmap. Example: 1920 source onto 800 gives
                     ' sx=2.4, so ir.Left-d.X=24 gives floor(57.6)-1=56.
-                    Dim sx = CDbl(back.Width) / d.Width, sy = CDbl(back.Height) / d.Height ' source px per dest px
+                    Dim sx = back.Width / d.Width, sy = back.Height / d.Height ' source px per dest px
                     Dim sl = Math.Max(0.0, Math.Floor((ir.Left - d.X) * sx) - 1)
                     Dim st = Math.Max(0.0, Math.Floor((ir.Top - d.Y) * sy) - 1)
                     Dim sr = Math.Min(CDbl(back.Width), Math.Ceiling((ir.Right - d.X) * sx) + 1)
