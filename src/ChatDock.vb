@@ -222,7 +222,7 @@ Public Class ChatDock
     ''' Makes Form_Shown apply the registry state only once.
     ''' </summary>
     Private mRestored As Boolean
-#Region "directly pls"
+#Region "Win32"
     Private Declare Function ReleaseCapture Lib "user32.dll" () As Boolean
     <DllImport("user32.dll")>
     Private Shared Function SendMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
@@ -251,7 +251,7 @@ Public Class ChatDock
     Private Const RegPath As String = "Software\LanvibexCS\ChatDock"
     ' Collapsed strip width: a narrow dock the user can still click to reopen.
     Private Const StripWidth As Integer = 26
-#Region "snshshot "
+#Region "머리줄"
     ' ---- Header host: flat white bar with the panel title. The title also
     ' doubles as the drag handle so the user can grab it and pull the panel
     ' out of its card. The 접기/떼어내기 buttons sit on its right edge.
