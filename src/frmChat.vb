@@ -372,8 +372,7 @@ Partial Public Class frmChat
         If (Not Me.FileTx Is Nothing) AndAlso (Not Me.RServer.IsStarted) Then FileTx.CancelAll("대화창을 닫아 멈췄습니다.")
 
         If Not Me.WebMsg.Document Is Nothing Then
-            Dim tagName As String = "html"
-            Dim coll As HtmlElementCollection = Me.WebMsg.Document.GetElementsByTagName(tagName)
+            Dim coll As HtmlElementCollection = Me.WebMsg.Document.GetElementsByTagName("html")
 
             If Not coll Is Nothing AndAlso coll.Count > 0 Then
                 ' Only the first html element's outer markup is saved, which is the whole
@@ -468,8 +467,7 @@ Partial Public Class frmChat
                     Me.SetTopLevel(True)
                 End If
                 Me.TopMost = True
-                Dim hwnd As IntPtr = Me.Handle
-                clsFlashWindow.FlashWindow(hwnd, True, False, 3)
+                clsFlashWindow.FlashWindow(Me.Handle, True, False, 3)
             End If
         End If
 
