@@ -207,7 +207,6 @@ Public Class LinkBorder
             If mRing Is Nothing OrElse mRing.IsDisposed Then
                 mRing = New RingForm()
                 ' 소유자로 붙여 작업표시줄 정리 시 함께 정리되게 하고 화면에 올린다.
-                ' IWin32Window 캐스트는 있어야 Show(owner)가 모호하지 않게 해결된다.
                 mRing.Show(mForm)
             End If
             ' 링 영역을 크기와 두께에 맞춘다.
